@@ -404,7 +404,7 @@ Public Class Principal
                     If str_smtpautentificacion = "a" Then
                         MailServer.Credentials = New System.Net.NetworkCredential(str_nombre_cuenta, str_contrasenia)
                     Else
-                        MailServer.UseDefaultCredentials = True
+                        MailServer.UseDefaultCredentials = False
                     End If
 
                     Try

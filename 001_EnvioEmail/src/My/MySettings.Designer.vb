@@ -45,3 +45,16 @@ Namespace My
         End Property
     End Class
 End Namespace
+
+Namespace My
+
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute()> _
+    Friend Module MySettingsProperty
+
+        Friend ReadOnly Property Settings() As Global.Envio_Email.My.MySettings
+            Get
+                Return Global.Envio_Email.My.MySettings.Default
+            End Get
+        End Property
+    End Module
+End Namespace
