@@ -1,0 +1,99 @@
+' EnvioEmail (001) started as its users do: mono EnvioEmail.exe "<connection>" ["<filter>"].
+Public Class EnvioEmailTests
+    Private ReadOnly Tag As String = Guid.NewGuid().ToString("N").Substring(0, 8)
+    Private Const Cuenta As String = "insert into EMAILS_CONFIGURACION (NOMBRECUENTA, SMTP, PUERTOSMTP, FIRMA, ADJUNTOFIRMA, ACUSE, SMTPAUTENTICACION, CONTRASENIA) values ('ventas@empresa.test', '127.0.0.1', 2525, "
+
+    Private Function Email(id As Integer, cuenta As Integer, texto As String, Optional html As String = "") As String
+        Return "insert into EMAILS (ID_EMAILS, ID_EMAILS_CONFIGURACION, ASUNTO, TEXTO, HTML) values (" & id & ", " & cuenta & ", 'Asunto " & Tag & " " & id & "', '" & texto & "', '" & html & "')"
+    End Function
+
+    Private Function Para(id As Integer, correo As String, Optional tipo As String = "PARA") As String
+        Return "insert into EMAILS_CUENTAS (ID_EMAILS, TIPO, CORREO) values (" & id & ", '" & tipo & "', '" & correo & "')"
+    End Function
+
+    Private Function Envio(cs As String, ParamArray filtro() As String) As Run
+        Return Start(Exe("001_EnvioEmail", "EnvioEmail"), {cs}.Concat(filtro), {"EnvioEmail"})
+    End Function
+
+    Private Function Enviados(cs As String) As String
+        Return String.Join(",", Rows(cs, "select ID_EMAILS from EMAILS where ENVIADO = 'a' and FECHA_ENVIO = current_date and HORA_ENVIO is not null order by 1").Select(Function(r) r(0).ToString()))
+    End Function
+
+    <Fact>
+    Public Sub SendsEveryQueuedEmailAndMarksItSent()
+        Dim cs = NewDb("empresa.sql", Cuenta & "'', '', '', '', '')", Email(1, 1, "Uno"), Para(1, "a@dest.test"), Email(2, 1, "Dos"), Para(2, "b@dest.test"))
+        Dim run = Envio(cs)
+        Assert.Empty(run.Dialogs)
+        Assert.Contains("To: a@dest.test", Mail("Asunto " & Tag & " 1"))
+        Assert.Contains("To: b@dest.test", Mail("Asunto " & Tag & " 2"))
+        Assert.Equal("1,2", Enviados(cs))
+    End Sub
+
+    <Fact>
+    Public Sub WithAFilterSendsOnlyTheRowsItSelects()
+        Dim cs = NewDb("empresa.sql", Cuenta & "'', '', '', '', '')", Email(1, 1, "Uno"), Para(1, "a@dest.test"), Email(2, 1, "Dos"), Para(2, "b@dest.test"))
+        Envio(cs, "ID_EMAILS = 2")
+        Assert.Null(Mail("Asunto " & Tag & " 1"))
+        Assert.NotNull(Mail("Asunto " & Tag & " 2"))
+        Assert.Equal("2", Enviados(cs))
+    End Sub
+
+    <Fact>
+    Public Sub ReportsRowsWithoutAccountRecipientOrValidAddressAndLeavesThemUnsent()
+        Dim cs = NewDb("empresa.sql", Cuenta & "'', '', '', '', '')",
+                       Email(1, 0, "Sin cuenta"), Para(1, "a@dest.test"),
+                       Email(2, 1, "Sin PARA"), Para(2, "c@dest.test", "COPIA"),
+                       Email(3, 1, "Mal correo"), Para(3, "no es correo"),
+                       Email(4, 1, "Bien"), Para(4, "d@dest.test"))
+        Dim run = Envio(cs)
+        Assert.Equal({"EnvioEmail"}, run.Dialogs)
+        Assert.Equal("4", Enviados(cs))
+    End Sub
+
+    <Fact>
+    Public Sub AccountWithAuthenticationSendsWithItsCredentials()
+        Dim cs = NewDb("empresa.sql", Cuenta & "'', '', '', 'a', 'secreto')", Email(1, 1, "Uno"), Para(1, "a@dest.test"))
+        Envio(cs)
+        Assert.NotNull(Mail("Asunto " & Tag & " 1"))
+        Assert.Equal("1", Enviados(cs))
+    End Sub
+
+    <Fact>
+    Public Sub PlainTextIsWrappedInHtmlWithBreaksAndTheSignatureWithItsWebLogo()
+        Dim cs = NewDb("empresa.sql", Cuenta & "'Un saludo', 'http://logo.test/l.png', 'a', '', '')",
+                       Email(1, 1, "Hola' || ascii_char(13) || ascii_char(10) || 'mundo"), Para(1, "a@dest.test"))
+        Envio(cs)
+        Dim m = Mail("Asunto " & Tag & " 1")
+        Assert.Contains("Disposition-Notification-To: ventas@empresa.test", m)
+        Assert.Contains("<HTML> <HEADER></HEADER> <BODY> <p>Hola<BR/>" & vbLf & "mundo</p> <hr style=""color: #0056b2;"" /> <p> <img src =""http://logo.test/l.png ""> </p> <p> Un saludo</p></BODY></HTML>", m)
+    End Sub
+
+    <Fact>
+    Public Sub HtmlBodyIsSentAsItIsWithTheSignatureLogoAndAttachmentsAsFiles()
+        Dim logo = Path.GetTempFileName()
+        Dim adjunto = Path.Combine(Path.GetTempPath(), "factura-" & Tag & ".txt")
+        File.WriteAllText(logo, "logo")
+        File.WriteAllText(adjunto, "factura")
+        Dim cs = NewDb("empresa.sql", Cuenta & "'Firma', '" & logo & "', '', '', '')",
+                       Email(1, 1, "<b>Hola</b>", "a"), Para(1, "a@dest.test"),
+                       "insert into EMAILS_ADJUNTOS (ID_EMAILS, FICHERO) values (1, '" & adjunto & "')")
+        Envio(cs)
+        Dim m = Mail("Asunto " & Tag & " 1")
+        Assert.Contains("<b>Hola</b><HTML> <HEADER></HEADER><BODY>  <p> Firma</p></BODY></HTML>", m)
+        Assert.Contains("name=factura-" & Tag & ".txt", m)
+        Assert.Contains("name=" & Path.GetFileName(logo), m)
+    End Sub
+
+    <Fact>
+    Public Sub RecipientsAreGroupedIntoToCcAndBcc()
+        Dim cs = NewDb("empresa.sql", Cuenta & "'', '', '', '', '')", Email(1, 1, "Uno"),
+                       Para(1, "a@dest.test"), Para(1, "b@dest.test"), Para(1, "c@dest.test", "COPIA"),
+                       Para(1, "d@dest.test", "copia oculta"), Para(1, "", "PARA"))
+        Envio(cs)
+        Dim m = Mail("Asunto " & Tag & " 1")
+        Assert.Contains("To: a@dest.test, b@dest.test", m)
+        Assert.Contains("Cc: c@dest.test", m)
+        Assert.DoesNotContain("d@dest.test" & vbLf, m.Split({"X-RcptTo"}, StringSplitOptions.None)(0))
+        Assert.Contains("X-RcptTo: a@dest.test, b@dest.test, c@dest.test, d@dest.test", m)
+    End Sub
+End Class

@@ -1,0 +1,135 @@
+Imports System.Diagnostics
+Imports System.Text
+Imports FirebirdSql.Data.FirebirdClient
+
+' Runs the suite's programs as their users start them, on databases the tests make.
+Public Module Suite
+    Public ReadOnly Root As String = FindRoot()
+    Public ReadOnly MailDir As String = If(Environment.GetEnvironmentVariable("MAILDIR"), "/var/lib/suite-mail")
+
+    Private Function FindRoot() As String
+        Dim d = AppContext.BaseDirectory
+        While Not File.Exists(Path.Combine(d, "Suite.slnx"))
+            d = Path.GetDirectoryName(d.TrimEnd("/"c))
+        End While
+        Return d
+    End Function
+
+    Public Function Conn(db As String) As String
+        Return "User=SYSDBA;Password=<SYSDBA_PASSWORD>;Database=" & db & ";DataSource=127.0.0.1;Port=3050;Charset=UTF8"
+    End Function
+
+    ' A new database from a script of db/, then the test's own SQL; returns its connection string.
+    Public Function NewDb(script As String, ParamArray sqls() As String) As String
+        Dim db = "/tmp/suitetest-" & Guid.NewGuid().ToString("N") & ".fdb"
+        Dim p = Process.Start(New ProcessStartInfo("bash", Root & "/scripts/newdb " & db & " " & Root & "/db/" & script) With {.UseShellExecute = False})
+        p.WaitForExit()
+        Assert.Equal(0, p.ExitCode)
+        Exec(Conn(db), sqls)
+        Return Conn(db)
+    End Function
+
+    Public Sub Exec(cs As String, ParamArray sqls() As String)
+        Using c As New FbConnection(cs)
+            c.Open()
+            For Each s In sqls
+                Using cmd As New FbCommand(s, c)
+                    cmd.ExecuteNonQuery()
+                End Using
+            Next
+        End Using
+    End Sub
+
+    Public Function Rows(cs As String, sql As String) As List(Of Object())
+        Dim r As New List(Of Object())
+        Using c As New FbConnection(cs)
+            c.Open()
+            Using rd = New FbCommand(sql, c).ExecuteReader()
+                While rd.Read()
+                    Dim v(rd.FieldCount - 1) As Object
+                    rd.GetValues(v)
+                    r.Add(v)
+                End While
+            End Using
+        End Using
+        Return r
+    End Function
+
+    Public Function Scalar(cs As String, sql As String) As Object
+        Return Rows(cs, sql)(0)(0)
+    End Function
+
+    Public Class Run
+        Public Output As String
+        Public Dialogs As New List(Of String)
+        Public ExitCode As Integer
+    End Class
+
+    ' Starts a built program with mono; every window whose title is in answer is answered with Return.
+    Public Function Start(exe As String, args As IEnumerable(Of String), Optional answer As String() = Nothing, Optional workDir As String = Nothing, Optional seconds As Integer = 90) As Run
+        Dim info As New ProcessStartInfo("mono", """" & exe & """ " & String.Join(" ", args.Select(Function(a) """" & a.Replace("\", "\\").Replace("""", "\""") & """"))) With {
+            .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True,
+            .WorkingDirectory = If(workDir, Path.GetDirectoryName(exe))}
+        info.EnvironmentVariables("LANG") = "es_ES.UTF-8"
+        info.EnvironmentVariables("MONO_IOMAP") = "all"
+        If Environment.GetEnvironmentVariable("DISPLAY") Is Nothing Then info.EnvironmentVariables("DISPLAY") = ":99"
+        Dim run As New Run
+        Dim out As New StringBuilder
+        Dim p As New Process With {.StartInfo = info}
+        AddHandler p.OutputDataReceived, Sub(s, e) If e.Data IsNot Nothing Then SyncLock out : out.AppendLine(e.Data) : End SyncLock
+        AddHandler p.ErrorDataReceived, Sub(s, e) If e.Data IsNot Nothing Then SyncLock out : out.AppendLine(e.Data) : End SyncLock
+        p.Start()
+        p.BeginOutputReadLine()
+        p.BeginErrorReadLine()
+        Dim limit = DateTime.Now.AddSeconds(seconds)
+        While Not p.WaitForExit(300)
+            If DateTime.Now > limit Then p.Kill() : Exit While
+            For Each title In If(answer, {})
+                For Each id In Xdotool("search --name ^" & title & "$").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+                    run.Dialogs.Add(title)
+                    Xdotool("key --window " & id & " Return")
+                Next
+            Next
+        End While
+        p.WaitForExit()
+        run.ExitCode = p.ExitCode
+        run.Output = out.ToString()
+        Return run
+    End Function
+
+    Private Function Xdotool(args As String) As String
+        Dim info As New ProcessStartInfo("xdotool", args) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        If Environment.GetEnvironmentVariable("DISPLAY") Is Nothing Then info.EnvironmentVariables("DISPLAY") = ":99"
+        Using p = Process.Start(info)
+            Dim o = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            Return o
+        End Using
+    End Function
+
+    Public Function Exe(part As String, name As String) As String
+        Return Path.Combine(Root, part, "src", "bin", "Debug", "net48", name & ".exe")
+    End Function
+
+    ' The message of the SMTP server's maildir whose subject is the given one, with base64 parts decoded.
+    Public Function Mail(subject As String) As String
+        For Each f In Directory.GetFiles(Path.Combine(MailDir, "new"))
+            Dim text = File.ReadAllText(f)
+            If text.Contains(vbLf & "Subject: " & subject & vbLf) OrElse text.Contains(vbLf & "Subject: " & subject & vbCrLf) Then
+                Return text & Decoded(text)
+            End If
+        Next
+        Return Nothing
+    End Function
+
+    Private Function Decoded(text As String) As String
+        Dim sb As New StringBuilder
+        For Each block In text.Split({vbLf & vbLf, vbCrLf & vbCrLf}, StringSplitOptions.None)
+            Try
+                sb.AppendLine(Encoding.UTF8.GetString(Convert.FromBase64String(block.Trim())))
+            Catch ex As FormatException
+            End Try
+        Next
+        Return sb.ToString()
+    End Function
+End Module
