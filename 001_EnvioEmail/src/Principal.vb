@@ -170,7 +170,7 @@ Public Class Principal
             '******* averiguamos los destinatarios *************
             If id_email_configuracion = 0 Then
 
-                alertaCorreo = vbLf & "No ha seleccionado una cuenta de envio" & vbLf & "Compruebe la cuenta asignada al empleado actual"
+                alertaCorreo = alertaCorreo & vbLf & "No ha seleccionado una cuenta de envio" & vbLf & "Compruebe la cuenta asignada al empleado actual"
                 todo = False
             End If
 
@@ -241,25 +241,25 @@ Public Class Principal
 
 
                 If str_para.Length = 0 Then
-                    alertaCorreo = vbLf & "Debe especificar una cuenta destino de tipo PARA."
+                    alertaCorreo = alertaCorreo & vbLf & "Debe especificar una cuenta destino de tipo PARA."
                     todo = False
                 End If
 
                 '' con la cuenta con la que se envia
                 If str_nombre_cuenta.Length = 0 Then
-                    alertaCorreo = vbLf & "Debe especificar la cuenta desde la que enviar."
+                    alertaCorreo = alertaCorreo & vbLf & "Debe especificar la cuenta desde la que enviar."
                     todo = False
                 End If
 
                 '' con el smtp 
                 If str_smtp.Length = 0 Then
-                    alertaCorreo = vbLf & "No se ha especificado el SMTP de la cuenta."
+                    alertaCorreo = alertaCorreo & vbLf & "No se ha especificado el SMTP de la cuenta."
                     todo = False
                 End If
 
                 '' con el puerto
                 If int_puertosmtp.ToString.Length = 0 Then
-                    alertaCorreo = vbLf & "No se ha especificado el puerto de la cuenta."
+                    alertaCorreo = alertaCorreo & vbLf & "No se ha especificado el puerto de la cuenta."
                     todo = False
 
                 End If

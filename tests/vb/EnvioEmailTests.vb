@@ -45,8 +45,11 @@ Public Class EnvioEmailTests
                        Email(2, 1, "Sin PARA"), Para(2, "c@dest.test", "COPIA"),
                        Email(3, 1, "Mal correo"), Para(3, "no es correo"),
                        Email(4, 1, "Bien"), Para(4, "d@dest.test"))
-        Dim run = Envio(cs)
-        Assert.Equal({"EnvioEmail"}, run.Dialogs)
+        Dim dialog = Assert.Single(Envio(cs).Dialogs)
+        Assert.Contains("Se han encontrado los siguientes errores", dialog)
+        Assert.Contains("No ha seleccionado una cuenta de envio", dialog)
+        Assert.Contains("Debe especificar una cuenta destino de tipo PARA.", dialog)
+        Assert.Contains("No se puedo añadir correo : no es correo", dialog)
         Assert.Equal("4", Enviados(cs))
     End Sub
 

@@ -65,45 +65,57 @@ Public Module Suite
         Public ExitCode As Integer
     End Class
 
-    ' Starts a built program with mono; every window whose title is in answer is answered with Return.
+    ' Starts a built program with mono. Each window whose title matches a pattern of answer is read
+    ' (Ctrl+C, then the clipboard) into Dialogs as "title: text", then answered with Return and Escape.
     Public Function Start(exe As String, args As IEnumerable(Of String), Optional answer As String() = Nothing, Optional workDir As String = Nothing, Optional seconds As Integer = 90) As Run
         Dim info As New ProcessStartInfo("mono", """" & exe & """ " & String.Join(" ", args.Select(Function(a) """" & a.Replace("\", "\\").Replace("""", "\""") & """"))) With {
             .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True,
             .WorkingDirectory = If(workDir, Path.GetDirectoryName(exe))}
         info.EnvironmentVariables("LANG") = "es_ES.UTF-8"
         info.EnvironmentVariables("MONO_IOMAP") = "all"
-        If Environment.GetEnvironmentVariable("DISPLAY") Is Nothing Then info.EnvironmentVariables("DISPLAY") = ":99"
+        info.EnvironmentVariables("DISPLAY") = Display
         Dim run As New Run
         Dim out As New StringBuilder
         Dim p As New Process With {.StartInfo = info}
         AddHandler p.OutputDataReceived, Sub(s, e) If e.Data IsNot Nothing Then SyncLock out : out.AppendLine(e.Data) : End SyncLock
         AddHandler p.ErrorDataReceived, Sub(s, e) If e.Data IsNot Nothing Then SyncLock out : out.AppendLine(e.Data) : End SyncLock
-        p.Start()
-        p.BeginOutputReadLine()
-        p.BeginErrorReadLine()
-        Dim limit = DateTime.Now.AddSeconds(seconds)
-        While Not p.WaitForExit(300)
-            If DateTime.Now > limit Then p.Kill() : Exit While
-            For Each title In If(answer, {})
-                For Each id In Xdotool("search --name ^" & title & "$").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
-                    run.Dialogs.Add(title)
-                    Xdotool("key --window " & id & " Return")
+        Dim seen As New HashSet(Of String)
+        SyncLock Screen
+            p.Start()
+            p.BeginOutputReadLine()
+            p.BeginErrorReadLine()
+            Dim limit = DateTime.Now.AddSeconds(seconds)
+            While Not p.WaitForExit(300)
+                If DateTime.Now > limit Then p.Kill() : Exit While
+                For Each title In If(answer, {})
+                    For Each id In Tool("xdotool", "search --name ^" & title & "$").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+                        If Not seen.Add(id) Then Continue For
+                        Threading.Thread.Sleep(300)
+                        Tool("sh", "-c ""xclip -i -selection clipboard /dev/null >/dev/null 2>&1""")
+                        Tool("xdotool", "key --window " & id & " ctrl+c")
+                        Threading.Thread.Sleep(300)
+                        run.Dialogs.Add(Tool("xdotool", "getwindowname " & id).Trim() & ": " & Tool("xclip", "-o -selection clipboard"))
+                        Tool("xdotool", "key --window " & id & " Return Escape")
+                    Next
                 Next
-            Next
-        End While
+            End While
+        End SyncLock
         p.WaitForExit()
         run.ExitCode = p.ExitCode
         run.Output = out.ToString()
         Return run
     End Function
 
-    Private Function Xdotool(args As String) As String
-        Dim info As New ProcessStartInfo("xdotool", args) With {.UseShellExecute = False, .RedirectStandardOutput = True}
-        If Environment.GetEnvironmentVariable("DISPLAY") Is Nothing Then info.EnvironmentVariables("DISPLAY") = ":99"
+    Private ReadOnly Display As String = If(Environment.GetEnvironmentVariable("DISPLAY"), ":99")
+    Private ReadOnly Screen As New Object
+
+    Private Function Tool(name As String, args As String) As String
+        Dim info As New ProcessStartInfo(name, args) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True, .StandardOutputEncoding = Encoding.UTF8}
+        info.EnvironmentVariables("DISPLAY") = Display
         Using p = Process.Start(info)
-            Dim o = p.StandardOutput.ReadToEnd()
-            p.WaitForExit()
-            Return o
+            Dim o = p.StandardOutput.ReadToEndAsync()
+            If Not p.WaitForExit(5000) Then p.Kill()
+            Return o.Result
         End Using
     End Function
 
