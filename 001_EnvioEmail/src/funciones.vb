@@ -4,12 +4,15 @@ Imports System.Security.Cryptography
 Module funciones
     Public conexion As New FbConnection
     Public ccconeccion As String
+    ' The common database's connection and its string.
+    Public oFBALTALIN As New FbConnection
+    Public cConexionComun As String
 
 
     Sub conectar_bd(ByRef cStringconexion)
         Dim [cstr] As String
         [cstr] = cStringconexion
-        ' Kept so desconectar_bd reassigns the same string.
+        ' Kept so DESCONECTAR_DBEMP reassigns the same string.
         ccconeccion = [cstr]
         Try
             conexion.ConnectionString = [cstr]
@@ -26,7 +29,23 @@ Module funciones
             MsgBox("ERROR.")
         End Try
     End Sub
-    Sub desconectar_bd()
+    Sub CONECTAR_FBALTALIN(ByVal cStringconexion As String)
+        cConexionComun = cStringconexion
+        Try
+            oFBALTALIN.ConnectionString = cConexionComun
+            If oFBALTALIN.State = ConnectionState.Closed Then
+                oFBALTALIN.Open()
+            End If
+        Catch ex As Exception
+            MsgBox("ERROR DE CONEXIÓN A LA BASE DE DATOS COMÚN.")
+        End Try
+    End Sub
+    Sub DESCONECTAR_DBCOMUN()
+        If oFBALTALIN.State = ConnectionState.Open Then
+            oFBALTALIN.Close()
+        End If
+    End Sub
+    Sub DESCONECTAR_DBEMP()
         Try
             conexion.ConnectionString = ccconeccion
             If conexion.State = ConnectionState.Open Then
@@ -36,6 +55,24 @@ Module funciones
             MsgBox("ERROR.")
         End Try
     End Sub
+
+    ' The Windows major version as text; empty on another system.
+    Function getVersion() As String
+        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then
+            Return ""
+        End If
+        Return Environment.OSVersion.Version.Major.ToString
+    End Function
+
+    ' Asks for a folder and returns its path; empty when the user cancels.
+    Function SELECTOR_CARPERTA() As String
+        Using selector As New FolderBrowserDialog
+            If selector.ShowDialog() = DialogResult.OK Then
+                Return selector.SelectedPath
+            End If
+        End Using
+        Return ""
+    End Function
 
     Function CARGA_DATATABLE(ByVal csql)
         Dim ADAPTADOR As New FbDataAdapter(csql, conexion)

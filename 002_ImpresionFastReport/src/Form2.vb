@@ -582,7 +582,7 @@ Public Class Form2
             fb_data_reader = fb_command_pdf.ExecuteReader()
             If fb_data_reader.Read() = True Then
                 cCarpetaela = Trim(fb_data_reader.Item("RUTA_ADJUNTOS")) & "\" & Trim(fb_data_reader.Item("RUTAFICHEROSPDF"))
-                If cCarpetaela.Length = 0 Then
+                If cCarpetaela.Trim("\"c).Length = 0 Then
                     MsgBox("No ha especificado en configuración para guardar los PDF:", vbInformation)
                     Return False
                 End If
