@@ -1,7 +1,7 @@
 ' A plain stand-in for the FastReport reporting library, which no registry serves: only the members
 ' that ImpresionFastReport calls. It runs the data sources' queries on the real database and lays the
 ' report out as plain text; the preview and the designer are plain windows
-' (Escape closes them), the printer is standard output.
+' (Escape or Cerrar closes them), the printer is standard output.
 Imports System.Xml.Linq
 Imports FirebirdSql.Data.FirebirdClient
 
@@ -185,10 +185,12 @@ Namespace FastReport
 
     Friend Module TextWindow
         Public Function Show(title As String, text As String, [readOnly] As Boolean) As String
-            Using window As New Form With {.Text = title, .Width = 800, .Height = 600, .KeyPreview = True}
-                AddHandler window.KeyDown, Sub(sender, e) If e.KeyCode = Keys.Escape Then window.Close()
+            Using window As New Form With {.Text = title, .Width = 800, .Height = 600}
                 Dim box As New TextBox With {.Multiline = True, .ScrollBars = ScrollBars.Both, .Dock = DockStyle.Fill, .Text = text, .ReadOnly = [readOnly], .Font = New Font(FontFamily.GenericMonospace, 9)}
+                Dim close As New Button With {.Text = "Cerrar", .Dock = DockStyle.Bottom, .DialogResult = DialogResult.Cancel}
                 window.Controls.Add(box)
+                window.Controls.Add(close)
+                window.CancelButton = close
                 window.ShowDialog()
                 Return box.Text
             End Using

@@ -66,8 +66,9 @@ Public Module Suite
     End Class
 
     ' Starts a built program with mono. Each window whose title matches a pattern of answer is read
-    ' (Ctrl+C, then the clipboard) into Dialogs as "title: text", then answered with Return and Escape.
-    Public Function Start(exe As String, args As IEnumerable(Of String), Optional answer As String() = Nothing, Optional workDir As String = Nothing, Optional seconds As Integer = 90) As Run
+    ' (Ctrl+C, then the clipboard) into Dialogs as "title: text", then answered with Return and Escape. The program is
+    ' ended when a window titled leftOpen shows, as its user would close it.
+    Public Function Start(exe As String, args As IEnumerable(Of String), Optional answer As String() = Nothing, Optional workDir As String = Nothing, Optional seconds As Integer = 90, Optional leftOpen As String = Nothing) As Run
         Dim info As New ProcessStartInfo("mono", """" & exe & """ " & String.Join(" ", args.Select(Function(a) """" & a.Replace("\", "\\").Replace("""", "\""") & """"))) With {
             .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True,
             .WorkingDirectory = If(workDir, Path.GetDirectoryName(exe))}
@@ -86,9 +87,9 @@ Public Module Suite
             p.BeginErrorReadLine()
             Dim limit = DateTime.Now.AddSeconds(seconds)
             While Not p.WaitForExit(300)
-                If DateTime.Now > limit Then p.Kill() : Exit While
+                If DateTime.Now > limit OrElse (leftOpen IsNot Nothing AndAlso Tool("xdotool", "search --onlyvisible --name ""^" & leftOpen & "$""") <> "") Then p.Kill() : Exit While
                 For Each title In If(answer, {})
-                    For Each id In Tool("xdotool", "search --name ^" & title & "$").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+                    For Each id In Tool("xdotool", "search --name ""^" & title & "$""").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
                         If Not seen.Add(id) Then Continue For
                         Threading.Thread.Sleep(300)
                         Tool("sh", "-c ""xclip -i -selection clipboard /dev/null >/dev/null 2>&1""")

@@ -1,0 +1,108 @@
+' ImpresionFastReport (002) started as the ERP does, with its 18 arguments, on databases the tests make.
+Public Class ImpresionTests
+    Private ReadOnly Carpeta As String = Path.Combine(Path.GetTempPath(), "adjuntos-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly Empresa, Comun As String
+
+    Public Sub New()
+        Directory.CreateDirectory(Path.Combine(Carpeta, "pdf"))
+        Empresa = NewDb("empresa.sql",
+            "insert into IMPUESTOS (ID_IMPUESTOS, IMPUESTO) values (1, 'IVA 21')",
+            "insert into IMPUESTOS (ID_IMPUESTOS, IMPUESTO) values (2, 'IVA 10')",
+            "insert into CLIENTES (ID_CLIENTES, NOMBRE, EMAIL, IBAN) values (1, 'Uno', 'uno@dest.test', 'ES9121000418450200051332')",
+            "insert into FACTURAS (ID_FACTURAS, ID_CLIENTES, NUMERO, TOTAL, ID_IMPUESTOS_SUB1) values (1, 1, 'F-001', 121, 1)",
+            "insert into FACTURAS (ID_FACTURAS, ID_CLIENTES, NUMERO, TOTAL, ID_IMPUESTOS_SUB1, ID_IMPUESTOS_SUB2) values (2, 1, 'F-002', 110, 2, 1)",
+            "insert into FACTURAS (ID_FACTURAS, ID_CLIENTES, NUMERO, TOTAL) values (3, 1, 'F-003', 50)",
+            "update CONFIGURACION set RUTA_ADJUNTOS = '" & Carpeta & "', RUTAFICHEROSPDF = 'pdf'",
+            "update CONFIG_DISENIOS set LIST_STYLE1_FONTBOLD = 'a', LIST_STYLE1_FONTCOLOR = '0x0000FF', STYLE1_FONTNAME = 'Courier', REGISTRO_MERCANTIL = 'Tomo 1'")
+        Comun = NewDb("comun.sql",
+            Impreso(1, "LISTADO", ""), Impreso(2, "LISTADO", "a"), Impreso(3, "ETIQUETA", ""), Impreso(4, "IMPRESO", ""),
+            "insert into CONFIG_IMPRESOS (ID_CONFIG_IMPRESOS, NOMBRE, TABLAPRINC, TIPO, FICHERO) values (5, 'otra', 'FACTURAS', 'LISTADO', '<Report><Dictionary><FirebirdDataConnection Name=""C"" ConnectionString=""x""><TableDataSource Name=""CLIENTES"" SelectCommand=""select * from CLIENTES""/></FirebirdDataConnection></Dictionary></Report>')")
+    End Sub
+
+    Private Function Impreso(id As Integer, tipo As String, desglose As String) As String
+        Return "insert into CONFIG_IMPRESOS (ID_CONFIG_IMPRESOS, NOMBRE, TABLAPRINC, TIPO, DESGLOSE_IMPUESTOS, FICHERO) values (" & id & ", 'impreso" & id & "', 'FACTURAS', '" & tipo & "', '" & desglose & "', '<Report/>')"
+    End Function
+
+    Private Function Imprime(impreso As String, criterios As String, salida As String, Optional filtro As String = "", Optional copias As String = "1", Optional impresora As String = "", Optional extra As String() = Nothing) As Run
+        Dim args = {Empresa, Comun, impreso, criterios, filtro, salida, "Mi empresa", "FALSE", "FALSE", "7", "", "0", "", "0", copias, "", "", impresora}
+        Return Start(Exe("002_ImpresionFastReport", "ImpresionFastReport"), args.Concat(If(extra, {})), {"ImpresionFastReport", "Vista previa.*"}, leftOpen:="Form2")
+    End Function
+
+    Private Function Impresos() As String
+        Return String.Join(",", Rows(Empresa, "select ID_FACTURAS from FACTURAS where IMPRESO = 'a' order by 1").Select(Function(r) r(0).ToString()))
+    End Function
+
+    <Fact>
+    Public Sub ListingPreviewShowsTheSelectedRowsWithTheListStylesAndParameters()
+        Dim preview = Assert.Single(Imprime("1", "SELECT T00.* FROM FACTURAS T00", "PANTALLA", "WHERE T00.TOTAL > 100", extra:={"cliente:Uno"}).Dialogs)
+        Assert.StartsWith("Vista previa: Mi empresa: ", preview)
+        Assert.Contains("Parámetro ID_empleados = 7", preview)
+        Assert.Contains("Parámetro cliente = Uno", preview)
+        Assert.Contains("Estilo Estilo 1: fuente Arial 10 negrita, texto Red, fondo White", preview)
+        Assert.Contains("[FACTURAS]" & vbLf & "1 | 1 | F-001 |", preview)
+        Assert.Contains(vbLf & "2 | 1 | F-002 |", preview)
+        Assert.DoesNotContain("F-003", preview)
+    End Sub
+
+    <Fact>
+    Public Sub ListingWithTaxBreakdownGetsItsTaxesAndALabelItsFirstLabel()
+        Dim listado = Imprime("2", "SELECT T00.* FROM FACTURAS T00", "IMPRESORA").Output
+        Assert.Contains("Parámetro nIDIMP1 = 1" & vbLf & "Parámetro nIDIMP2 = 2" & vbLf & "Parámetro nIDIMP3 = 0", listado)
+        Assert.Contains("Parámetro IMPUESTO1 = IVA 21" & vbLf & "Parámetro IMPUESTO2 = IVA 10" & vbLf & "Parámetro IMPUESTO3 = " & vbLf, listado)
+        Assert.DoesNotContain("FIRSTLABEL", listado)
+        Dim etiqueta = Imprime("3", "SELECT T00.* FROM FACTURAS T00", "IMPRESORA").Output
+        Assert.Contains("Parámetro FIRSTLABEL = 5", etiqueta)
+        Assert.DoesNotContain("nIDIMP1", etiqueta)
+    End Sub
+
+    <Fact>
+    Public Sub DocumentsArePrintedOneByOneWithTheirNameIbanCopiesAndPrinterAndMarkedPrinted()
+        Dim salida = Imprime("4", "SELECT T00.* FROM FACTURAS T00 WHERE T00.ID_FACTURAS IN (1, 2)", "IMPRESORA", copias:="2", impresora:="HP").Output
+        Dim impresiones = salida.Split({"=== Impresora: HP, copias: 2" & vbLf}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal(2, impresiones.Length)
+        Assert.StartsWith("Informe: FACTURAS_1", impresiones(0))
+        Assert.Contains("Parámetro cIBANFormat = ES91 2100 0418 4502 0005 1332", impresiones(0))
+        Assert.Contains("Parámetro Registro mercantil = Tomo 1", impresiones(0))
+        Assert.Contains("Estilo Estilo 1: fuente Courier 10, texto Black", impresiones(0))
+        Assert.Contains("[FACTURAS]" & vbLf & "1 | 1 | F-001 |", impresiones(0))
+        Assert.StartsWith("Informe: FACTURAS_2", impresiones(1))
+        Assert.Contains("[FACTURAS]" & vbLf & "2 | 1 | F-002 |", impresiones(1))
+        Assert.Equal("1,2", Impresos())
+    End Sub
+
+    <Fact>
+    Public Sub DocumentsPrintedOnTheDotMatrixPrinterAreMarkedPrinted()
+        Dim salida = Imprime("4", "SELECT T00.* FROM FACTURAS T00 WHERE T00.ID_FACTURAS = 3", "MATRIX", impresora:="EPSON").Output
+        Assert.Contains("=== Impresora: EPSON, copias: 1" & vbLf & "Informe: FACTURAS_3", salida)
+        Assert.Equal("3", Impresos())
+    End Sub
+
+    <Fact>
+    Public Sub DocumentsExportedToPdfGetAFileEachInTheConfiguredFolder()
+        Imprime("4", "SELECT T00.* FROM FACTURAS T00 WHERE T00.ID_FACTURAS IN (1, 2)", "PDF")
+        Assert.Contains("1 | 1 | F-001 |", File.ReadAllText(Path.Combine(Carpeta, "pdf", "FACTURAS_1.pdf")))
+        Assert.Contains("2 | 1 | F-002 |", File.ReadAllText(Path.Combine(Carpeta, "pdf", "FACTURAS_2.pdf")))
+        Assert.Equal("", Impresos())
+    End Sub
+
+    <Fact>
+    Public Sub ADocumentIsPreviewed()
+        Dim preview = Assert.Single(Imprime("4", "SELECT T00.* FROM FACTURAS T00 WHERE T00.ID_FACTURAS = 2", "PANTALLA").Dialogs)
+        Assert.StartsWith("Vista previa: FACTURAS_2: Informe: FACTURAS_2", preview)
+        Assert.Contains("[FACTURAS]" & vbLf & "2 | 1 | F-002 |", preview)
+        Assert.Equal("", Impresos())
+    End Sub
+
+    <Fact>
+    Public Sub ItsOwnChecksAreReported()
+        Assert.Contains("No se ha seleccionado impreso.", Assert.Single(Imprime("0", "SELECT T00.* FROM FACTURAS T00", "PANTALLA").Dialogs))
+        Assert.Contains("No se ha especificado consulta para la tabla principal.", Assert.Single(Imprime("1", "", "PANTALLA").Dialogs))
+        Assert.Contains("No se ha encontrado el fichero", Imprime("9", "SELECT T00.* FROM FACTURAS T00", "PANTALLA").Dialogs.First())
+        Assert.Contains("Error al activar tabla: FACTURAS", Assert.Single(Imprime("5", "SELECT T00.* FROM FACTURAS T00", "PANTALLA").Dialogs))
+        Assert.Contains("No se han encontrado registros a imprimir.", Assert.Single(Imprime("4", "SELECT T00.* FROM FACTURAS T00 WHERE T00.ID_FACTURAS = 0", "IMPRESORA").Dialogs))
+        Exec(Empresa, "update CONFIGURACION set RUTAFICHEROSPDF = 'falta'")
+        Assert.Contains("La ruta especificada en configuración para guardar los PDF no existe:", Assert.Single(Imprime("1", "SELECT T00.* FROM FACTURAS T00", "PDF").Dialogs))
+        Exec(Empresa, "update CONFIGURACION set RUTA_ADJUNTOS = '', RUTAFICHEROSPDF = ''")
+        Assert.Contains("No ha especificado en configuración para guardar los PDF:", Assert.Single(Imprime("1", "SELECT T00.* FROM FACTURAS T00", "PDF").Dialogs))
+    End Sub
+End Class
