@@ -64,9 +64,9 @@ Module funciones
         Return Environment.OSVersion.Version.Major.ToString
     End Function
 
-    ' Asks for a folder and returns its path; empty when the user cancels.
+    ' Asks for a folder, from the current one, and returns its path; empty when the user cancels.
     Function SELECTOR_CARPERTA() As String
-        Using selector As New FolderBrowserDialog
+        Using selector As New FolderBrowserDialog With {.SelectedPath = Environment.CurrentDirectory}
             If selector.ShowDialog() = DialogResult.OK Then
                 Return selector.SelectedPath
             End If

@@ -844,7 +844,7 @@ Public Class Form2
 
                     Try
                         Report.Prepare()
-                        Report.Export(exportCSV, cCarpetaela & "\" & Trim(cnombreExport) & ".xls")
+                        Report.Export(exportCSV, cCarpetaela & "\" & Trim(cnombreExport) & ".csv")
                     Catch ex As Exception
                         MsgBox("Ha ocurrido el siguiente error al exportar a CSV" & vbLf & ex.Message, vbInformation)
                         Return False

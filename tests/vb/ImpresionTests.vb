@@ -11,7 +11,11 @@ Public Class ImpresionTests
             "insert into CLIENTES (ID_CLIENTES, NOMBRE, EMAIL, IBAN) values (1, 'Uno', 'uno@dest.test', 'ES9121000418450200051332')",
             "insert into FACTURAS (ID_FACTURAS, ID_CLIENTES, NUMERO, TOTAL, ID_IMPUESTOS_SUB1) values (1, 1, 'F-001', 121, 1)",
             "insert into FACTURAS (ID_FACTURAS, ID_CLIENTES, NUMERO, TOTAL, ID_IMPUESTOS_SUB1, ID_IMPUESTOS_SUB2) values (2, 1, 'F-002', 110, 2, 1)",
-            "insert into FACTURAS (ID_FACTURAS, ID_CLIENTES, NUMERO, TOTAL) values (3, 1, 'F-003', 50)",
+            "insert into CLIENTES (ID_CLIENTES, NOMBRE, EMAIL) values (2, 'Dos', 'dos@dest.test')",
+            "insert into FACTURAS (ID_FACTURAS, ID_CLIENTES, NUMERO, TOTAL) values (3, 2, 'F-003', 50)",
+            "insert into EMAILS_CONFIGURACION (ID_EMAILS_CONFIGURACION, NOMBRECUENTA, SMTP, PUERTOSMTP) values (1, 'ventas@empresa.test', '127.0.0.1', 2525)",
+            "insert into EMPLEADOS (ID_EMPLEADOS, ID_EMAILS_CONFIGURACION) values (7, 1)",
+            "insert into EMAILS_GENERADOS (ID_EMAILS_GENERADOS) values (3)",
             "update CONFIGURACION set RUTA_ADJUNTOS = '" & Carpeta & "', RUTAFICHEROSPDF = 'pdf'",
             "update CONFIG_DISENIOS set LIST_STYLE1_FONTBOLD = 'a', LIST_STYLE1_FONTCOLOR = '0x0000FF', STYLE1_FONTNAME = 'Courier', REGISTRO_MERCANTIL = 'Tomo 1'")
         Comun = NewDb("comun.sql",
@@ -23,9 +27,11 @@ Public Class ImpresionTests
         Return "insert into CONFIG_IMPRESOS (ID_CONFIG_IMPRESOS, NOMBRE, TABLAPRINC, TIPO, DESGLOSE_IMPUESTOS, FICHERO) values (" & id & ", 'impreso" & id & "', 'FACTURAS', '" & tipo & "', '" & desglose & "', '<Report/>')"
     End Function
 
-    Private Function Imprime(impreso As String, criterios As String, salida As String, Optional filtro As String = "", Optional copias As String = "1", Optional impresora As String = "", Optional extra As String() = Nothing) As Run
-        Dim args = {Empresa, Comun, impreso, criterios, filtro, salida, "Mi empresa", "FALSE", "FALSE", "7", "", "0", "", "0", copias, "", "", impresora}
-        Return Start(Exe("002_ImpresionFastReport", "ImpresionFastReport"), args.Concat(If(extra, {})), {"ImpresionFastReport", "Vista previa.*"}, leftOpen:="Form2")
+    Private Function Imprime(impreso As String, criterios As String, salida As String, Optional filtro As String = "", Optional copias As String = "1", Optional impresora As String = "", Optional extra As String() = Nothing,
+                             Optional disenio As String = "FALSE", Optional empleado As String = "7", Optional correo As String = "", Optional generado As String = "0",
+                             Optional answer As String() = Nothing, Optional workDir As String = Nothing) As Run
+        Dim args = {Empresa, Comun, impreso, criterios, filtro, salida, "Mi empresa", disenio, "FALSE", empleado, correo, "0", "", generado, copias, "", "", impresora}
+        Return Start(Exe("002_ImpresionFastReport", "ImpresionFastReport"), args.Concat(If(extra, {})), If(answer, {"ImpresionFastReport", "Vista previa.*"}), workDir, leftOpen:="Form2")
     End Function
 
     Private Function Impresos() As String
@@ -104,5 +110,47 @@ Public Class ImpresionTests
         Assert.Contains("La ruta especificada en configuración para guardar los PDF no existe:", Assert.Single(Imprime("1", "SELECT T00.* FROM FACTURAS T00", "PDF").Dialogs))
         Exec(Empresa, "update CONFIGURACION set RUTA_ADJUNTOS = '', RUTAFICHEROSPDF = ''")
         Assert.Contains("No ha especificado en configuración para guardar los PDF:", Assert.Single(Imprime("1", "SELECT T00.* FROM FACTURAS T00", "PDF").Dialogs))
+    End Sub
+
+    <Fact>
+    Public Sub AnEmailedDocumentIsQueuedAndEnvioEmailSendsItWithThePdf()
+        Imprime("4", "SELECT T00.* FROM FACTURAS T00 WHERE T00.ID_FACTURAS = 1", "EMAIL", correo:="otro@dest.test", generado:="3")
+        Dim id = Scalar(Empresa, "select ID_EMAILS from EMAILS_GENERADOS where ID_EMAILS_GENERADOS = 3 and GENERADO = 'a'")
+        Assert.Equal(1, Rows(Empresa, "select 1 from EMAILS where ID_EMAILS_CONFIGURACION = 1 and ID_EMAILS = " & id).Count)
+        Dim asunto = "Documento FACTURAS_1.pdf"
+        Exec(Empresa, "update EMAILS set ASUNTO = ASUNTO || ' " & Carpeta & "'")
+        Start(Exe("001_EnvioEmail", "EnvioEmail"), {Empresa, "ID_EMAILS = " & id.ToString()}, {"EnvioEmail"})
+        Dim m = Mail(asunto & " " & Carpeta)
+        Assert.Contains("To: otro@dest.test", m)
+        Assert.Contains("filename=FACTURAS_1.pdf", m)
+        Assert.Contains("1 | 1 | F-001 |", m)
+    End Sub
+
+    <Fact>
+    Public Sub SeveralEmailedDocumentsGoEachToItsCustomerAndAnEmployeeWithoutAccountGetsNone()
+        Imprime("4", "SELECT T00.* FROM FACTURAS T00 WHERE T00.ID_FACTURAS IN (1, 3)", "EMAIL", correo:="otro@dest.test", generado:="3", empleado:="8")
+        Assert.Equal("0", Scalar(Empresa, "select ID_EMAILS from EMAILS_GENERADOS where GENERADO = 'a'").ToString())
+        Dim emails = Rows(Empresa, "select E.ID_EMAILS_CONFIGURACION, C.CORREO, A.FICHERO from EMAILS E join EMAILS_CUENTAS C on C.ID_EMAILS = E.ID_EMAILS and C.TIPO = 'PARA' join EMAILS_ADJUNTOS A on A.ID_EMAILS = E.ID_EMAILS order by E.ID_EMAILS")
+        Assert.Equal({"0 uno@dest.test " & Carpeta & "\pdf\FACTURAS_1.pdf", "0 dos@dest.test " & Carpeta & "\pdf\FACTURAS_3.pdf"}, emails.Select(Function(r) String.Join(" ", r)))
+    End Sub
+
+    <Fact>
+    Public Sub TheCsvExportIsWrittenAsCsvIntoTheChosenFolder()
+        Dim run = Imprime("1", "SELECT T00.* FROM FACTURAS T00", "CSV", workDir:=Carpeta, answer:={"CSVExport", "Browse For Folder"})
+        Assert.Equal(2, run.Dialogs.Count)
+        Assert.Contains("[FACTURAS]" & vbLf & "1 | 1 | F-001 |", File.ReadAllText(Path.Combine(Carpeta, "Mi empresa.csv")))
+    End Sub
+
+    <Fact>
+    Public Sub TheDesignerChangesTheReportAndSaveBlockFbStoresItBack()
+        Dim run = Imprime("1", "SELECT T00.* FROM FACTURAS T00", "PANTALLA", disenio:="TRUE", answer:={"Dise.*>key ctrl+End;type nuevo;key Escape"})
+        Assert.StartsWith("Dise", Assert.Single(run.Dialogs))
+        Dim guardado = ""
+        For i = 1 To 50
+            guardado = Text.Encoding.UTF8.GetString(Scalar(Comun, "select FICHERO from CONFIG_IMPRESOS where ID_CONFIG_IMPRESOS = 1"))
+            If guardado <> "<Report/>" Then Exit For
+            Threading.Thread.Sleep(200)
+        Next
+        Assert.Equal("<Report/>nuevo", guardado)
     End Sub
 End Class

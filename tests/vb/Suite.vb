@@ -66,7 +66,8 @@ Public Module Suite
     End Class
 
     ' Starts a built program with mono. Each window whose title matches a pattern of answer is read
-    ' (Ctrl+C, then the clipboard) into Dialogs as "title: text", then answered with Return and Escape. The program is
+    ' (Ctrl+C, then the clipboard) into Dialogs as "title: text", then answered with Return and Escape,
+    ' or with the xdotool commands after a ">" in the pattern ("key End;type x;key Escape"). The program is
     ' ended when a window titled leftOpen shows, as its user would close it.
     Public Function Start(exe As String, args As IEnumerable(Of String), Optional answer As String() = Nothing, Optional workDir As String = Nothing, Optional seconds As Integer = 90, Optional leftOpen As String = Nothing) As Run
         Dim info As New ProcessStartInfo("mono", """" & exe & """ " & String.Join(" ", args.Select(Function(a) """" & a.Replace("\", "\\").Replace("""", "\""") & """"))) With {
@@ -88,7 +89,9 @@ Public Module Suite
             Dim limit = DateTime.Now.AddSeconds(seconds)
             While Not p.WaitForExit(300)
                 If DateTime.Now > limit OrElse (leftOpen IsNot Nothing AndAlso Tool("xdotool", "search --onlyvisible --name ""^" & leftOpen & "$""") <> "") Then p.Kill() : Exit While
-                For Each title In If(answer, {})
+                For Each pattern In If(answer, {})
+                    Dim title = pattern.Split(">"c)(0)
+                    Dim actions = If(pattern.Contains(">"), pattern.Substring(title.Length + 1), "key Return Escape")
                     For Each id In Tool("xdotool", "search --name ""^" & title & "$""").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
                         If Not seen.Add(id) Then Continue For
                         Threading.Thread.Sleep(300)
@@ -96,7 +99,10 @@ Public Module Suite
                         Tool("xdotool", "key --window " & id & " ctrl+c")
                         Threading.Thread.Sleep(300)
                         run.Dialogs.Add(Tool("xdotool", "getwindowname " & id).Trim() & ": " & Tool("xclip", "-o -selection clipboard"))
-                        Tool("xdotool", "key --window " & id & " Return Escape")
+                        For Each action In actions.Split(";"c)
+                            Dim verb = action.Split(" "c)(0)
+                            Tool("xdotool", verb & " --window " & id & action.Substring(verb.Length))
+                        Next
                     Next
                 Next
             End While
