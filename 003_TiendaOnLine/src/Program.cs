@@ -231,7 +231,8 @@ namespace TiendaOnLine
 
                 String cErrorMensaje = "";
                 //Si no indica los datos para acceder a la tienda online se indica al usuario que revise la configuración.ini para acceder a la tienda online
-                if (BaseUrl.Trim()=="")
+                // Datos_Generales appends "/api" to the address, so an empty address reads "/api".
+                if (BaseUrl.Trim()=="/api")
                 {
                     if (lMuestraMensaje)
                     {
