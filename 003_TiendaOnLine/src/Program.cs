@@ -550,9 +550,8 @@ namespace TiendaOnLine
             {
                 byte[] MyData = new byte[0];
                 MyData = (byte[])(oSetArticulo["IMAGEN"]);
-                // OpenOrCreate does not truncate, so a shorter image written over an older, longer
-                // file keeps the old trailing bytes.
-                FileStream fs = new FileStream(cArchivo, FileMode.OpenOrCreate, FileAccess.Write);
+                // Create truncates a file left there, so no old trailing bytes stay after a shorter image.
+                FileStream fs = new FileStream(cArchivo, FileMode.Create, FileAccess.Write);
                 fs.Write(MyData, 0, MyData.Length);
                 fs.Close();
 

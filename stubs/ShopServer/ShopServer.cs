@@ -5,7 +5,8 @@
 // resource or id 404. Filters: filter[field]=[value] matches exactly without regard to case (on a
 // multilingual field, any language's value), filter[id]=>[n] gives the greater ids; sort=[field_ASC]
 // or [field_DESC]; display=full gives whole entities. A multilingual field sent with two values for
-// one language keeps the last. A new product gets its stock row; images are kept per product.
+// one language keeps the last. A new product gets its stock row; images are uploaded (multipart),
+// listed, served and deleted per product.
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -39,7 +40,7 @@ static class ShopServer
         {
             HttpListenerContext context = listener.GetContext();
             int status;
-            XElement answer = null;
+            object answer = null;
             try
             {
                 status = Handle(context.Request, ref answer);
@@ -53,14 +54,14 @@ static class ShopServer
             context.Response.StatusCode = status;
             if (status == 401)
                 context.Response.AddHeader("WWW-Authenticate", "Basic realm=\"Tienda\"");
-            byte[] body = Encoding.UTF8.GetBytes(answer == null ? "" : new XElement("prestashop", answer).ToString());
-            context.Response.ContentType = "text/xml; charset=utf-8";
+            byte[] body = answer as byte[] ?? Encoding.UTF8.GetBytes(answer == null ? "" : new XElement("prestashop", answer).ToString());
+            context.Response.ContentType = answer is byte[] ? "image/jpeg" : "text/xml; charset=utf-8";
             context.Response.OutputStream.Write(body, 0, body.Length);
             context.Response.Close();
         }
     }
 
-    static int Handle(HttpListenerRequest request, ref XElement answer)
+    static int Handle(HttpListenerRequest request, ref object answer)
     {
         string auth = request.Headers["Authorization"] ?? "";
         string user = auth.StartsWith("Basic ") ? Encoding.UTF8.GetString(Convert.FromBase64String(auth.Substring(6))).Split(':')[0] : request.QueryString["ws_key"];
@@ -146,7 +147,7 @@ static class ShopServer
         return value.Elements("language").Any() ? value.Elements("language").Select(l => l.Value) : new[] { value.Value };
     }
 
-    static int Image(HttpListenerRequest request, long product, long image, ref XElement answer)
+    static int Image(HttpListenerRequest request, long product, long image, ref object answer)
     {
         if (!Data["products"].ContainsKey(product))
             return 404;
@@ -156,13 +157,16 @@ static class ShopServer
             return 404;
         switch (request.HttpMethod)
         {
+            case "GET" when image != 0:
+                answer = images[image];
+                return 200;
             case "GET":
                 answer = new XElement("image", new XAttribute("id", product), images.Keys.Select(i => new XElement("declination", new XAttribute("id", i))));
                 return 200;
             case "POST":
                 var upload = new MemoryStream();
                 request.InputStream.CopyTo(upload);
-                images[++lastImage] = upload.ToArray();
+                images[++lastImage] = FilePart(upload.ToArray(), Encoding.ASCII.GetBytes("\r\n--" + request.ContentType.Split('=').Last().Trim('"')));
                 answer = new XElement("image", new XElement("id", lastImage), new XElement("id_product", product));
                 return 201;
             case "DELETE":
@@ -170,5 +174,20 @@ static class ShopServer
                 return image != 0 ? 200 : 405;
         }
         return 405;
+    }
+
+    // The file of a multipart/form-data upload: from the end of its part's headers to the boundary.
+    static byte[] FilePart(byte[] body, byte[] boundary)
+    {
+        int start = Find(body, Encoding.ASCII.GetBytes("\r\n\r\n"), 0) + 4;
+        return body.Skip(start).Take(Find(body, boundary, start) - start).ToArray();
+    }
+
+    static int Find(byte[] data, byte[] part, int from)
+    {
+        for (int i = from; i <= data.Length - part.Length; i++)
+            if (data.Skip(i).Take(part.Length).SequenceEqual(part))
+                return i;
+        return data.Length;
     }
 }
