@@ -385,11 +385,11 @@ namespace TiendaOnLine
                     // fetched.
                     FbCommand cmdID = new FbCommand("SELECT FIRST(1) TO_ID_PEDIDOS FROM PEDIDOS WHERE TO_ID_PEDIDOS>0 ORDER BY TO_ID_PEDIDOS DESC", Conexion);
                     FbDataReader oSetID = cmdID.ExecuteReader();
-                    oSetID.Read();
 
                     OrderFactory OrderFact = new OrderFactory(BaseUrl, Account, Password);
                     List<long> PedidosID = new List<long>();
-                    if (oSetID.HasRows)
+                    // The provider's HasRows is true for any select, so the read itself tells.
+                    if (oSetID.Read())
                     {
                         cUltPedidoWF = ">[" + oSetID["TO_ID_PEDIDOS"].ToString() + "]";
                         Dictionary<string, string> filter = new Dictionary<string, string>();
@@ -416,16 +416,15 @@ namespace TiendaOnLine
 
                             if (ClienteId>0)
                             {
-                                AltaPedidos(Conexion, Pedido, ClienteId, nIDDelegacion, nIDSerie, nIDDepartamento, BaseUrl, Account, Password, oSetContadores, nIDEmpleado, lMuestraMensaje);
-                            }
-                            cFicLog.WriteLine("---Fin proceso importación de pedidos de la tienda online.");
-                            // With arguments, the end message appears once for each order, because
-                            // it is inside the loop.
-                            if (args.Length>0)
-                            {
-                                MessageBox(0, "Fin proceso actualización datos tienda online, revise las indicendias para más información.", "Atención", 0);
+                                AltaPedidos(Conexion, Pedido, ClienteId, nIDDepartamento, nIDSerie, nIDDelegacion, BaseUrl, Account, Password, oSetContadores, nIDEmpleado, lMuestraMensaje);
                             }
                         });
+                        // With arguments, the end message appears once, after every order.
+                        cFicLog.WriteLine("---Fin proceso importación de pedidos de la tienda online.");
+                        if (args.Length>0)
+                        {
+                            MessageBox(0, "Fin proceso actualización datos tienda online, revise las indicendias para más información.", "Atención", 0);
+                        }
                     }
                     else
                     {
@@ -1624,7 +1623,7 @@ namespace TiendaOnLine
                 cValor = "";
                 int nNumCarac = Resultado["NOMINPUT"].ToString().Trim().Length;
                 // NOMINPUT is the trimmed procedure parameter name, and the first three characters
-                // are dropped to get the column name, so a parameter "I_FECHA" gives "FECHA". A
+                // are dropped to get the column name, so a parameter "IN_FECHA" gives "FECHA". A
                 // name shorter than three characters makes Substring throw.
                 cCampo = Resultado["NOMINPUT"].ToString().Trim().Substring(3, nNumCarac - 3);
                 switch (cCampo)
@@ -1901,10 +1900,8 @@ namespace TiendaOnLine
                             case "COSTE_MEDIO":
                                 if (lActualizarFPagoFB)
                                 {
-                                    // The average cost is tested after truncation to a whole
-                                    // number, so an average below 1 (for example 0.40) counts as
-                                    // zero and the last cost is used instead.
-                                    if(Convert.ToInt64(oSetArti["COSTE_MEDIO"])!=0)
+                                    // Without an average cost (0) the last cost is used.
+                                    if(Convert.ToDecimal(oSetArti["COSTE_MEDIO"])!=0)
                                     {
                                         decimal nCostePrecio = Convert.ToDecimal(oSetArti["COSTE_MEDIO"]);
                                         cValor = nCostePrecio.ToString().Replace(",", ".");
@@ -2047,11 +2044,10 @@ namespace TiendaOnLine
             //Se recupera el id de FB del país teniendo en cosnideración todos los campos del país(Código de dos letras, nombre del país y demás)
             cmdPais = new FbCommand("SELECT ID_PAISES FROM PAISES WHERE CODIGO2LETRAS='" + TextoSql(cPais) + "'", Conexion);
             oSetPais = cmdPais.ExecuteReader();
-            oSetPais.Read();
 
-            // HasRows is true when the query returned any row. With no matching ISO code,
+            // Read is true when the query returned a row. With no matching ISO code,
             // nIDPaisFB stays 0 and the town search below finds nothing.
-            if (oSetPais.HasRows)
+            if (oSetPais.Read())
             { 
                 nIDPaisFB = Convert.ToInt64(oSetPais["ID_PAISES"]);
             }
@@ -2251,9 +2247,8 @@ namespace TiendaOnLine
                         // is reused for a new query.
                         oSetPais.Close();
                         oSetPais = cmdPais.ExecuteReader();
-                        oSetPais.Read();
 
-                        if (oSetPais.HasRows)
+                        if (oSetPais.Read())
                         {
                             nIDPaisFB = Convert.ToInt64(oSetPais["ID_PAISES"]);
                         }
@@ -2277,10 +2272,8 @@ namespace TiendaOnLine
                                 nIDProvinciaFB = Convert.ToInt64(oSetPoblaciones["ID_PROVINCIA"]);
                                 ni++;
                             }
-                            // The match compares against the customer's first-address city, not
-                            // this address's city, so a different city on a later address falls
-                            // back to the first town with the postcode.
-                            if (oSetPoblaciones["MUNICIPIO"].ToString().Trim() == cCity.Trim() || oSetPoblaciones["POBLACION"].ToString().Trim() == cCity.Trim())
+                            // The match compares against this address's own city.
+                            if (oSetPoblaciones["MUNICIPIO"].ToString().Trim() == WFDirec.city.Trim() || oSetPoblaciones["POBLACION"].ToString().Trim() == WFDirec.city.Trim())
                             {
                                 nIDPoblacionFB = Convert.ToInt64(oSetPoblaciones["ID_POBLACIONES"]);
                                 nIDProvinciaFB = Convert.ToInt64(oSetPoblaciones["ID_PROVINCIA"]);
@@ -2460,8 +2453,7 @@ namespace TiendaOnLine
             {
                 cmdTemp = new FbCommand("SELECT ID_DELEGACIONES, ID_DEPARTAMENTOS, ID_EMPLEADOS FROM EMPLEADOS WHERE CODIGO_EMPLE = '" + TextoSql(cCodEmpleado.ToString().TrimEnd()) + "'", Conexion);
                 oSetEmplTemp = cmdTemp.ExecuteReader();
-                oSetEmplTemp.Read();
-                if(oSetEmplTemp.HasRows)
+                if(oSetEmplTemp.Read())
                 { 
                     nIDEmpleado = Convert.ToInt32(oSetEmplTemp["ID_EMPLEADOS"]);
                 }
@@ -2493,11 +2485,11 @@ namespace TiendaOnLine
             //Se recupera la key de acceso a la tienda online
             Account = oSetContadores["TO_CUENTA"].ToString();
 
-            //Se recupera la delegación del empleado
-            nIDDepartamento = Convert.ToInt32(oSetEmplTemp["ID_DELEGACIONES"]);
-
             //Se recupera el departamento del empleado
-            nIDDelegacion = Convert.ToInt32(oSetEmplTemp["ID_DEPARTAMENTOS"]);
+            nIDDepartamento = Convert.ToInt32(oSetEmplTemp["ID_DEPARTAMENTOS"]);
+
+            //Se recupera la delegación del empleado
+            nIDDelegacion = Convert.ToInt32(oSetEmplTemp["ID_DELEGACIONES"]);
 
             //Se recupera la serie del departamento
             nIDSerie = Convert.ToInt32(oSetDept["ID_SERIES_SUB2"]);
