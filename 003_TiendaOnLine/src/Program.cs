@@ -435,10 +435,13 @@ namespace TiendaOnLine
                         else
                         {
                             cFicLog.WriteLine("---No se han encontrado pedidos nuevos para importar.");
-                            cFicLog.Close();
                         }
-                        Conexion.Close();
-                        Environment.Exit(0);
+                        if (cFunc == "ImportarPedidos")
+                        {
+                            cFicLog.Close();
+                            Conexion.Close();
+                            Environment.Exit(0);
+                        }
                     }
                 }
 
@@ -2216,6 +2219,9 @@ namespace TiendaOnLine
                     DireccTO.ForEach(id =>
                     {
                         nIDCliDireccionFB = 0;
+                        nIDPaisFB = 0;
+                        nIDProvinciaFB = 0;
+                        nIDPoblacionFB = 0;
                         Bukimedia.PrestaSharp.Entities.address WFDirec = DirFactory.Get(id);
 
                         //Se comprueba si la dirección de la tienda online ya está relacionada con una dirección del cliente en la base de datos

@@ -54,12 +54,13 @@ public class ImportarPedidosTests : IDisposable
     {
         Pedido("Bank wire", 21m, new order_row { product_id = 50, product_quantity = 2, product_price = 10.5m, product_name = "Mesa" },
             new order_row { product_id = 999, product_quantity = 1, product_price = 3m, product_name = "Otro" });
+        long marsella = new AddressFactory(shop.Api, Shop.Key, "").Add(new address { id_customer = cliente, id_country = 1, alias = "Marsella", postcode = "13001", city = "Marseille", address1 = "Rue 3" }).id;
         string db = Empresa();
         Assert.Equal(Fin, Tienda(null, db, "ImportarPedidos", "1", "0", "0").Output);
 
         Assert.Equal(cliente + " Ana Pérez B123 ana@dest.test 1 2 1 3 7 2", Fila(db, "select TO_ID_CLIENTES, NOMBRECOMERCIAL, CIF_NIF, E_MAIL, ID_PAISES, ID_POBLACIONES, ID_PROVINCIA, ID_DELEGACIONES, ID_FORMAPAGO, T_PRECIO from CLIENTES"));
-        Assert.Equal(new[] { casa + " Casa 2 ana@dest.test", oficina + " Oficina 1 ana@dest.test" },
-            Rows(db, "select TO_ID_CLIDIRECCIONES, DENOMINACION, ID_POBLACIONES, E_MAIL from CLIDIRECCIONES order by 1").Select(r => string.Join(" ", r.Select(v => v.ToString().Trim()))));
+        Assert.Equal(new[] { casa + " Casa 2 1 ana@dest.test", oficina + " Oficina 1 1 ana@dest.test", marsella + " Marsella 0 0 ana@dest.test" },
+            Rows(db, "select TO_ID_CLIDIRECCIONES, DENOMINACION, ID_POBLACIONES, ID_PROVINCIA, E_MAIL from CLIDIRECCIONES order by 1").Select(r => string.Join(" ", r.Select(v => v.ToString().Trim()))));
         Assert.Equal("1 3 1 4 1 1 5 1 2 1 oficina REFBank wire 2026-12-10 4.13 Pendiente servir a",
             Fila(db, "select P.TO_ID_PEDIDOS, P.ID_DELEGACIONES, P.ID_DEPARTAMENTOS, P.ID_SERIES, P.ID_ALMACENES, P.ID_FORMAPAGO, P.ID_SITUACIONPRES, P.ID_IMPUESTOS_SUB5, P.ID_IMPUESTOS_SUB6, P.ID_TRANSPORTISTAS, " +
                 "(select lower(DENOMINACION) from CLIDIRECCIONES D where D.ID_CLIDIRECCIONES = P.ID_CLIDIRECCIONES_SUB2), P.REFERENCIA, P.FECHA, P.IMPORTE_PORTES, P.ESTADO, P.TO_TIENDA_ONLINE from PEDIDOS P"));
@@ -96,6 +97,12 @@ public class ImportarPedidosTests : IDisposable
             "insert into ARTICULOS (ID_ARTICULOS, REFERENCIA, NOMBRE_ART, ID_FAMILIAS, VISIBLEWEB, TO_ENVIARARTWEB) values (2, 'S-1', 'Silla', 1, 'a', 'a')");
         Assert.Equal(Fin + Fin, Tienda(null, db, "SubirImportar", "1", "0", "0").Output);
         Assert.Single(Rows(db, "select 1 from PEDIDOS where TO_ID_PEDIDOS = 1"));
-        Assert.Equal("S-1", new ProductFactory(shop.Api, Shop.Key, "").Get(Convert.ToInt64(Scalar(db, "select TO_ID_ARTICULOS from ARTICULOS where ID_ARTICULOS = 2"))).reference);
+        var silla = new ProductFactory(shop.Api, Shop.Key, "").Get(Convert.ToInt64(Scalar(db, "select TO_ID_ARTICULOS from ARTICULOS where ID_ARTICULOS = 2")));
+        Assert.Equal("S-1", silla.reference);
+
+        // With no new order, the articles that changed are still sent.
+        Exec(db, "update ARTICULOS set NOMBRE_ART = 'Silla roja', TO_ENVIARARTWEB = 'a' where ID_ARTICULOS = 2");
+        Assert.Equal("Atención: No se han encontrado pedidos nuevos para importar.\n" + Fin, Tienda(null, db, "SubirImportar", "1", "0", "0").Output);
+        Assert.Equal("Silla roja", new ProductFactory(shop.Api, Shop.Key, "").Get(silla.id).name.Single().Value);
     }
 }
