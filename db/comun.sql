@@ -12,6 +12,11 @@ CREATE TABLE CONFIG_IMPRESOS (
   DESGLOSE_IMPUESTOS CHAR(1) DEFAULT '' NOT NULL,
   FICHERO BLOB SUB_TYPE BINARY
 );
+/* 1: a listing of the invoices; 2: one invoice a document. Each .frx names the main table's data source. */
+INSERT INTO CONFIG_IMPRESOS (NOMBRE, TABLAPRINC, TIPO, FICHERO) VALUES ('Listado de facturas', 'FACTURAS', 'LISTADO',
+  '<Report><Dictionary><FirebirdDataConnection Name="Conexion" ConnectionString=""><TableDataSource Name="FACTURAS" SelectCommand="select * from FACTURAS"/></FirebirdDataConnection></Dictionary></Report>');
+INSERT INTO CONFIG_IMPRESOS (NOMBRE, TABLAPRINC, TIPO, FICHERO) VALUES ('Factura', 'FACTURAS', 'IMPRESO',
+  '<Report><Dictionary><FirebirdDataConnection Name="Conexion" ConnectionString=""><TableDataSource Name="FACTURAS" SelectCommand="select * from FACTURAS"/></FirebirdDataConnection></Dictionary></Report>');
 
 /* The licensed modules: one row, with no subscription (NumMantenimiento empty). */
 CREATE TABLE VERSION (

@@ -1,7 +1,8 @@
 ' A plain stand-in for the FastReport reporting library, which no registry serves: only the members
 ' that ImpresionFastReport calls. It runs the data sources' queries on the real database and lays the
 ' report out as plain text; the preview and the designer are plain windows
-' (Escape or Cerrar closes them), the printer is standard output.
+' (Escape or Cerrar closes them), the printer is standard output. The designer shows the .frx with
+' the connections and data sources that the report holds in memory.
 Imports System.Xml.Linq
 Imports FirebirdSql.Data.FirebirdClient
 
@@ -172,10 +173,16 @@ Namespace FastReport
             If text IsNot Nothing AndAlso text.PrintAfterExport Then Print(text.PrinterName, PrintSettings.Copies, prepared)
         End Sub
 
-        ' The designer: the .frx text in a window; closing it writes the text back to the file.
+        ' The designer: the .frx text, with the connections and data sources as they are in memory, in a
+        ' window; closing it writes the text back to the file.
         Public Sub Design()
             IsDesigning = True
-            File.WriteAllText(FileName, TextWindow.Show("Diseño: " & ReportInfo.Name, File.ReadAllText(FileName), False))
+            Dim frx = XDocument.Load(FileName)
+            frx.Descendants("FirebirdDataConnection").Remove()
+            If frx.Root.Element("Dictionary") Is Nothing Then frx.Root.Add(New XElement("Dictionary"))
+            frx.Root.Element("Dictionary").Add(Dictionary.Connections.Select(Function(c) New XElement("FirebirdDataConnection", New XAttribute("Name", If(c.Name, "")), New XAttribute("ConnectionString", c.ConnectionString),
+                c.Tables.Select(Function(t) New XElement("TableDataSource", New XAttribute("Name", t.Name), New XAttribute("SelectCommand", t.SelectCommand), If(t.Enabled, Nothing, New XAttribute("Enabled", "false")))))))
+            File.WriteAllText(FileName, TextWindow.Show("Diseño: " & ReportInfo.Name, frx.ToString(), False))
             IsDesigning = False
         End Sub
 
