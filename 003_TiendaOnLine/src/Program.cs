@@ -318,9 +318,16 @@ namespace TiendaOnLine
                     }
                     catch (Bukimedia.PrestaSharp.PrestaSharpException ex)
                     {
+                        // An image the shop no longer has is cleared locally all the same.
+                        if (ex.ResponseHttpStatusCode != System.Net.HttpStatusCode.NotFound)
+                        {
+                            MessageBox(0, "Ha ocurrido un problema y no se ha podido borrar la imagen en la tienda online.", "Atención", 0);
+                            cFicLog.WriteLine("---Ha ocurrido un problema y no se ha podido borrar la imagen en la tienda online, identificador de tienda:" + nIDDeTienda);
+                            cFicLog.Close();
+                            Conexion.Close();
+                            Environment.Exit(0);
+                        }
                     }
-                    // The local image id is cleared even when the shop delete failed, because
-                    // errors from the shop are ignored.
                     FbCommand cmdActulizar = new FbCommand("UPDATE ARTICULOS SET TO_ID_IMAGEN=0 WHERE TO_ID_ARTICULOS=" + nIDDeTienda, Conexion);
                     cmdActulizar.ExecuteNonQuery();
                     MessageBox(0, "Se ha borrado la imagen para el artículo seleccionado en la tienda online.", "Atención", 0);
@@ -374,6 +381,8 @@ namespace TiendaOnLine
                     }
                     catch (Bukimedia.PrestaSharp.PrestaSharpException ex)
                     {
+                        MessageBox(0, "Ha ocurrido un problema y no se ha podido actualizar el artículo en la tienda online.", "Atención", 0);
+                        cFicLog.WriteLine("---Ha ocurrido un problema y no se ha podido actualizar el artículo en la tienda online, identificador de tienda:" + nIDDeTienda);
                     }
                 }
 
@@ -524,6 +533,7 @@ namespace TiendaOnLine
                     }
                 }
             }
+            oSetArticulos.Close();
         }
 
         /// <summary>
@@ -790,14 +800,11 @@ namespace TiendaOnLine
                                 nIDArticuloTO = id;
                             });
                         }
-                        // The discount is sent even when no id was found. With id 0, the filter
-                        // for product 0 is used.
-                        AltaDescuentos(Conexion, BaseUrl, Account, Password, Convert.ToInt64(nIDArticuloTO.ToString()), Convert.ToDecimal(oSetArticulos[cDTO].ToString()));
-
-                        // Only a product found in the shop gets linked and loses its send flag.
-                        // Otherwise it is tried again on the next run.
+                        // Only a product found in the shop gets its discount, is linked and loses
+                        // its send flag. Otherwise it is tried again on the next run.
                         if (nIDArticuloTO > 0)
                         {
+                            AltaDescuentos(Conexion, BaseUrl, Account, Password, Convert.ToInt64(nIDArticuloTO.ToString()), Convert.ToDecimal(oSetArticulos[cDTO].ToString()));
                             // The update hour comes from EMPLE_MODI_H, the article's last change
                             // hour, and not from the current clock.
                             cmdArt1 = new FbCommand("UPDATE ARTICULOS SET TO_ID_ARTICULOS=" + nIDArticuloTO + ", TO_ENVIARARTWEB=' ',TO_F_ULTACTUALIZACION='" + ConvierteFechaHora(DateTime.Now, "FB", false) + "',TO_H_ULTACTUALIZACION='" + oSetArticulos["EMPLE_MODI_H"].ToString() + "' WHERE ID_ARTICULOS=" + nIDArticuloFB, Conexion);
@@ -918,6 +925,7 @@ namespace TiendaOnLine
             //Generamos la consulta para saber qué artículos tenemos que enviar la imagen a la tienda online
             cmdArt = new FbCommand("SELECT ART.ID_ARTICULOS, ART.TO_ID_ARTICULOS, ART.IMAGEN, ART.NOMBRE_IMAGEN, ART.ENVIMAGENWEB, ART.NOMBRE_ART FROM ARTICULOS ART " +
                 "WHERE ART.VISIBLEWEB='a' AND ART.ENVIMAGENWEB='a' AND ART.TO_ID_ARTICULOS>0", Conexion);
+            oSetArticulos.Close();
             oSetArticulos = cmdArt.ExecuteReader();
 
             while (oSetArticulos.Read())
@@ -1042,95 +1050,6 @@ namespace TiendaOnLine
                         }                        
                         cFicLog.WriteLine("---Se ha dado de alta la familia:" + oSetFam["FAMILIA"].ToString().TrimEnd().ToUpperInvariant());
                     }
-
-                    // Subfamilies are created here only for a family not linked before. For
-                    // families that were already linked, the lAltaSubFamilia block below only
-                    // refreshes subfamilies that already have a shop id.
-                    if (nIDFamiliaTO > 0)
-                    {
-                        //Se realiza un recorrido de las subfamilias para ver si están en estado para realizar su publicación
-                        FbCommand cmdSubFam = new FbCommand("SELECT * FROM SUBFAMILIA WHERE VISIBLEWEB='a' AND ID_FAMILIAS=" + nIDFamFB, Conexion);
-                        FbDataReader oSetSubFam = cmdSubFam.ExecuteReader();
-
-                        while (oSetSubFam.Read())
-                        {
-                            if(Convert.ToInt64(oSetSubFam["TO_ID_SUBFAMILIA"]) <= 0)
-                            {
-                                cSubFamilia = "[" + oSetSubFam["SUBFAMILIA"].ToString().TrimEnd().ToUpperInvariant() + "]";
-                                nIDSubFamilia = Convert.ToInt64(oSetSubFam["ID_SUBFAMILIA"]);
-
-                                Dictionary<string, string> Subfam = new Dictionary<string, string>();
-                                Subfam.Add("name", cSubFamilia);
-
-                                List<long> SubFamTO = CategoryFactory.GetIdsByFilter(Subfam, "name_ASC");
-                                nIDSubFamiliaTO = 0;
-
-                                if (SubFamTO.Count() > 0)
-                                {
-                                    SubFamTO.ForEach(id =>
-                                    {
-                                        nIDSubFamiliaTO = id;
-                                        return;
-                                    });
-                                    if (nIDSubFamiliaTO > 0)
-                                    {
-                                        lAltaSubFamilia = true;
-                                        FbCommand cmdFamEstTO = new FbCommand("UPDATE SUBFAMILIA SET TO_ID_SUBFAMILIA=" + nIDSubFamiliaTO + " WHERE ID_SUBFAMILIA=" + nIDSubFamilia, Conexion);
-                                        cmdFamEstTO.ExecuteNonQuery();
-                                    }                                    
-                                }
-                                else
-                                {
-                                    Bukimedia.PrestaSharp.Entities.category SubCat = new Bukimedia.PrestaSharp.Entities.category();
-                                    idioma.Value = oSetSubFam["SUBFAMILIA"].ToString().TrimEnd();
-                                    SubCat.AddLinkRewrite(idioma);
-                                    SubCat.name.Add(new Bukimedia.PrestaSharp.Entities.AuxEntities.language(nIdIdioma, oSetSubFam["SUBFAMILIA"].ToString().TrimEnd()));
-                                    SubCat.meta_description.Add(new Bukimedia.PrestaSharp.Entities.AuxEntities.language(nIdIdioma, oSetSubFam["SUBFAMILIA"].ToString().TrimEnd()));
-                                    SubCat.meta_keywords.Add(new Bukimedia.PrestaSharp.Entities.AuxEntities.language(nIdIdioma, oSetSubFam["SUBFAMILIA"].ToString().TrimEnd()));
-                                    SubCat.meta_title.Add(new Bukimedia.PrestaSharp.Entities.AuxEntities.language(nIdIdioma, oSetSubFam["SUBFAMILIA"].ToString().TrimEnd()));
-                                    // Subfamilies hang from the family's shop category.
-                                    SubCat.id_parent = nIDFamiliaTO;
-                                    SubCat.active = 1;
-                                    SubCat.date_add = ConvierteFechaHora(DateTime.Now, "PS", false);
-
-                                    if (oSetSubFam["DESCRIP_LARGA"].ToString().Equals(""))
-                                    {
-                                        SubCat.description.Add(new Bukimedia.PrestaSharp.Entities.AuxEntities.language(nIdIdioma, oSetSubFam["SUBFAMILIA"].ToString().TrimEnd()));
-                                    }
-                                    else
-                                    {
-                                        SubCat.description.Add(new Bukimedia.PrestaSharp.Entities.AuxEntities.language(nIdIdioma, oSetSubFam["DESCRIP_LARGA"].ToString().TrimEnd()));
-
-                                    }
-                                    try
-                                    {
-                                        CategoryFactory.Add(SubCat);
-                                    }
-                                    catch (System.NullReferenceException RE)
-                                    {
-                                    }
-
-                                    SubFamTO = CategoryFactory.GetIdsByFilter(Subfam, "name_ASC");
-                                    nIDSubFamiliaTO = 0;
-                                    if (SubFamTO.Count() > 0)
-                                    {
-                                        SubFamTO.ForEach(id =>
-                                        {
-                                            nIDSubFamiliaTO = id;
-                                            return;
-                                        });                                        
-                                    }
-                                    if (nIDSubFamiliaTO > 0)
-                                    {
-                                        FbCommand cmdFamEstTO = new FbCommand("UPDATE SUBFAMILIA SET TO_ID_SUBFAMILIA=" + nIDSubFamiliaTO + " WHERE ID_SUBFAMILIA=" + nIDSubFamilia, Conexion);
-                                        cmdFamEstTO.ExecuteNonQuery();
-                                    }
-                                    cFicLog.WriteLine("---Se ha dado de alta la subfamilia:" + oSetSubFam["SUBFAMILIA"].ToString().TrimEnd().ToUpperInvariant());
-                                }
-                            }
-                        }
-                        oSetSubFam.Close();
-                    }
                 }
                 else
                 {
@@ -1139,6 +1058,94 @@ namespace TiendaOnLine
                     lExiteFamilia = true;
                     lAltaSubFamilia = true;
                     nIDFamiliaTO = Convert.ToInt64(oSetFam["TO_ID_FAMILIAS"]);
+                }
+
+                // Subfamilies without a shop id are linked or created here, for a new family and
+                // for one already linked alike. The lAltaSubFamilia block below refreshes them.
+                if (nIDFamiliaTO > 0)
+                {
+                    //Se realiza un recorrido de las subfamilias para ver si están en estado para realizar su publicación
+                    FbCommand cmdSubFam = new FbCommand("SELECT * FROM SUBFAMILIA WHERE VISIBLEWEB='a' AND ID_FAMILIAS=" + nIDFamFB, Conexion);
+                    FbDataReader oSetSubFam = cmdSubFam.ExecuteReader();
+
+                    while (oSetSubFam.Read())
+                    {
+                        if(Convert.ToInt64(oSetSubFam["TO_ID_SUBFAMILIA"]) <= 0)
+                        {
+                            cSubFamilia = "[" + oSetSubFam["SUBFAMILIA"].ToString().TrimEnd().ToUpperInvariant() + "]";
+                            nIDSubFamilia = Convert.ToInt64(oSetSubFam["ID_SUBFAMILIA"]);
+
+                            Dictionary<string, string> Subfam = new Dictionary<string, string>();
+                            Subfam.Add("name", cSubFamilia);
+
+                            List<long> SubFamTO = CategoryFactory.GetIdsByFilter(Subfam, "name_ASC");
+                            nIDSubFamiliaTO = 0;
+
+                            if (SubFamTO.Count() > 0)
+                            {
+                                SubFamTO.ForEach(id =>
+                                {
+                                    nIDSubFamiliaTO = id;
+                                    return;
+                                });
+                                if (nIDSubFamiliaTO > 0)
+                                {
+                                    lAltaSubFamilia = true;
+                                    FbCommand cmdFamEstTO = new FbCommand("UPDATE SUBFAMILIA SET TO_ID_SUBFAMILIA=" + nIDSubFamiliaTO + " WHERE ID_SUBFAMILIA=" + nIDSubFamilia, Conexion);
+                                    cmdFamEstTO.ExecuteNonQuery();
+                                }                                    
+                            }
+                            else
+                            {
+                                Bukimedia.PrestaSharp.Entities.category SubCat = new Bukimedia.PrestaSharp.Entities.category();
+                                idioma.Value = oSetSubFam["SUBFAMILIA"].ToString().TrimEnd();
+                                SubCat.AddLinkRewrite(idioma);
+                                SubCat.name.Add(new Bukimedia.PrestaSharp.Entities.AuxEntities.language(nIdIdioma, oSetSubFam["SUBFAMILIA"].ToString().TrimEnd()));
+                                SubCat.meta_description.Add(new Bukimedia.PrestaSharp.Entities.AuxEntities.language(nIdIdioma, oSetSubFam["SUBFAMILIA"].ToString().TrimEnd()));
+                                SubCat.meta_keywords.Add(new Bukimedia.PrestaSharp.Entities.AuxEntities.language(nIdIdioma, oSetSubFam["SUBFAMILIA"].ToString().TrimEnd()));
+                                SubCat.meta_title.Add(new Bukimedia.PrestaSharp.Entities.AuxEntities.language(nIdIdioma, oSetSubFam["SUBFAMILIA"].ToString().TrimEnd()));
+                                // Subfamilies hang from the family's shop category.
+                                SubCat.id_parent = nIDFamiliaTO;
+                                SubCat.active = 1;
+                                SubCat.date_add = ConvierteFechaHora(DateTime.Now, "PS", false);
+
+                                if (oSetSubFam["DESCRIP_LARGA"].ToString().Equals(""))
+                                {
+                                    SubCat.description.Add(new Bukimedia.PrestaSharp.Entities.AuxEntities.language(nIdIdioma, oSetSubFam["SUBFAMILIA"].ToString().TrimEnd()));
+                                }
+                                else
+                                {
+                                    SubCat.description.Add(new Bukimedia.PrestaSharp.Entities.AuxEntities.language(nIdIdioma, oSetSubFam["DESCRIP_LARGA"].ToString().TrimEnd()));
+
+                                }
+                                try
+                                {
+                                    CategoryFactory.Add(SubCat);
+                                }
+                                catch (System.NullReferenceException RE)
+                                {
+                                }
+
+                                SubFamTO = CategoryFactory.GetIdsByFilter(Subfam, "name_ASC");
+                                nIDSubFamiliaTO = 0;
+                                if (SubFamTO.Count() > 0)
+                                {
+                                    SubFamTO.ForEach(id =>
+                                    {
+                                        nIDSubFamiliaTO = id;
+                                        return;
+                                    });                                        
+                                }
+                                if (nIDSubFamiliaTO > 0)
+                                {
+                                    FbCommand cmdFamEstTO = new FbCommand("UPDATE SUBFAMILIA SET TO_ID_SUBFAMILIA=" + nIDSubFamiliaTO + " WHERE ID_SUBFAMILIA=" + nIDSubFamilia, Conexion);
+                                    cmdFamEstTO.ExecuteNonQuery();
+                                }
+                                cFicLog.WriteLine("---Se ha dado de alta la subfamilia:" + oSetSubFam["SUBFAMILIA"].ToString().TrimEnd().ToUpperInvariant());
+                            }
+                        }
+                    }
+                    oSetSubFam.Close();
                 }
 
                 if (lExiteFamilia && nIDFamiliaTO > 0)
@@ -1180,8 +1187,7 @@ namespace TiendaOnLine
 
                     while (oSetSubFam.Read())
                     {
-                        // Only subfamilies that already have a shop id are refreshed here.
-                        // Unlinked ones wait until the family is processed as new.
+                        // Only subfamilies that have a shop id are refreshed here.
                         if (Convert.ToInt64(oSetSubFam["TO_ID_SUBFAMILIA"]) > 0)
                         {
                             try
@@ -1578,6 +1584,7 @@ namespace TiendaOnLine
                 {
                     nIDImpTransp = Convert.ToInt64(oSetArti["ID_IMPUESTOS"]);
                 }
+                oSetArti.Close();
             }
 
             // The delivery address is only linked when AltaClientes, or an earlier import, has
@@ -1593,7 +1600,7 @@ namespace TiendaOnLine
                 {
                     nNIDClidireccionesWFP = Convert.ToInt64(oSetDirec["ID_CLIDIRECCIONES"]);
                 }
-
+                oSetDirec.Close();
             }
 
             //Se recuperan los campos de la tabla Pedidos directamente de los procedures y así no serán necesarios actualizaciones que sí se tengan que revisar macros
@@ -1787,6 +1794,7 @@ namespace TiendaOnLine
                 Conexion.Close();
                 Environment.Exit(0);
             }
+            Resultado.Close();
 
             //Actualizar el campo ID_FORMAPAGO una vez creado  el pedido
             FbCommand cmdArtUp = new FbCommand("UPDATE PEDIDOS SET ID_FORMAPAGO=" + nIDformaPagoFook + " WHERE ID_PEDIDOS=" + nIDPedidoFB, Conexion);
@@ -1955,10 +1963,13 @@ namespace TiendaOnLine
                         Conexion.Close();
                         Environment.Exit(0);
                     }
-                    // A new parameter reader is opened for every line and closed here.
+                    // The line's readers are opened for every line and closed here.
                     Resultado.Close();
+                    oSetArti.Close();
+                    DatosPorDefecto.Close();
                 }
             }
+            oSetImp.Close();
             cFicLog.WriteLine("---Alta del pedido con referencia : '" + Pedido.reference + "' forma pago " + Pedido.payment + " id forma pago fb " + nIDformaPagoFook.ToString());
         }
 
@@ -2085,8 +2096,8 @@ namespace TiendaOnLine
 
             // A customer counts as already known if the shop id, the email or the tax number
             // matches. When several match, the highest local id wins. An empty email or tax number
-            // also matches local rows with empty values.
-            cmd = new FbCommand("SELECT FIRST(1) ID_CLIENTES, TO_ID_CLIENTES, E_MAIL FROM CLIENTES WHERE TO_ID_CLIENTES=" + Convert.ToInt64(nIDCliente) + " OR E_MAIL='" + TextoSql(Cliente.email) + "' OR CIF_NIF='" + TextoSql(cTIF) + "' ORDER BY ID_CLIENTES DESC", Conexion);
+            // matches no one.
+            cmd = new FbCommand("SELECT FIRST(1) ID_CLIENTES, TO_ID_CLIENTES, E_MAIL FROM CLIENTES WHERE TO_ID_CLIENTES=" + Convert.ToInt64(nIDCliente) + " OR (E_MAIL<>'' AND E_MAIL='" + TextoSql(Cliente.email) + "') OR (CIF_NIF<>'' AND CIF_NIF='" + TextoSql(cTIF) + "') ORDER BY ID_CLIENTES DESC", Conexion);
             FbDataReader oSetCli = cmd.ExecuteReader();
             bool lActualizarCliFB = false;
             // The first pass only detects a row. The reader is reopened to read it, as in

@@ -90,6 +90,19 @@ public class ImportarPedidosTests : IDisposable
     }
 
     [Fact]
+    public void ANewCustomerWithoutTaxNumberIsNotTakenForALocalCustomerWithoutOne()
+    {
+        long luis = new CustomerFactory(shop.Api, Shop.Key, "").Add(new customer { firstname = "Luis", lastname = "Gil", email = "luis@dest.test" }).id;
+        new AddressFactory(shop.Api, Shop.Key, "").Add(new address { id_customer = luis, id_country = 1, alias = "Casa", postcode = "28001", city = "Madrid", address1 = "Calle 3" });
+        new OrderFactory(shop.Api, Shop.Key, "").Add(new order { id_customer = luis, id_carrier = carrier, payment = "Bank wire", reference = "REFL", date_add = "2026-12-10 10:00:00" });
+        string db = Empresa("insert into CLIENTES (ID_CLIENTES, NOMBRECOMERCIAL, E_MAIL) values (8, 'Bar Pepe', 'pepe@bar.test')");
+        Assert.Equal(Fin, Tienda(null, db, "ImportarPedidos", "1", "0", "0").Output);
+        Assert.Equal(new[] { "Bar Pepe pepe@bar.test 0", "Luis Gil luis@dest.test " + luis },
+            Rows(db, "select NOMBRECOMERCIAL, E_MAIL, TO_ID_CLIENTES from CLIENTES order by NOMBRECOMERCIAL").Select(r => string.Join(" ", r)));
+        Assert.Equal("Luis Gil", Fila(db, "select C.NOMBRECOMERCIAL from PEDIDOS P join CLIENTES C on C.ID_CLIENTES = P.ID_CLIENTES"));
+    }
+
+    [Fact]
     public void SubirImportarImportsTheOrdersAndThenSendsTheArticles()
     {
         Pedido("Bank wire", 0m);

@@ -41,7 +41,7 @@ public class SubirArticulosTests : IDisposable
     long Categoria(string nombre) => categories.Add(new category { name = { new language(1, nombre) }, active = 1 }).id;
 
     [Fact]
-    public void FamiliesBrandsArticlesDiscountsStockAndImagesReachTheShopAndASecondRunCreatesNothing()
+    public void FamiliesBrandsArticlesDiscountsStockAndImagesReachTheShopAndASecondRunCreatesOnlyANewSubfamily()
     {
         long jardin = Categoria("JARDIN");
         long servicio = products.Add(new product { reference = "S-1" }).id;
@@ -90,10 +90,12 @@ public class SubirArticulosTests : IDisposable
         Assert.Equal(0, products.Get(viejo).active);
         Assert.Equal("  ", string.Concat(Rows(db, "select TO_ENVIARSTOCKWEB from STOCK where ID_ALMACENES = 1").Select(r => r[0])));
 
-        Exec(db, "update ARTICULOS set TO_ENVIARARTWEB = 'a', PVP1 = 90", "update STOCK set CANTIDAD = 5, TO_ENVIARSTOCKWEB = 'a' where ID_ARTICULOS = 1 and ID_ALMACENES = 1");
+        Exec(db, "update ARTICULOS set TO_ENVIARARTWEB = 'a', PVP1 = 90", "update STOCK set CANTIDAD = 5, TO_ENVIARSTOCKWEB = 'a' where ID_ARTICULOS = 1 and ID_ALMACENES = 1",
+            "insert into SUBFAMILIA (ID_SUBFAMILIA, ID_FAMILIAS, SUBFAMILIA, VISIBLEWEB) values (2, 1, 'Sillas', 'a')");
         Tienda(null, db, "SubirArticulos", "1", "0", "0");
         Assert.Equal(3, products.GetIds().Count);
-        Assert.Equal(3, categories.GetIds().Count);
+        Assert.Equal(4, categories.GetIds().Count);
+        Assert.Equal(muebles, categories.Get(Convert.ToInt64(Scalar(db, "select TO_ID_SUBFAMILIA from SUBFAMILIA where ID_SUBFAMILIA = 2"))).id_parent);
         Assert.Single(new ManufacturerFactory(shop.Api, Shop.Key, "").GetIds());
         Assert.Equal(90m, products.Get(mesaTO.id).price);
         Assert.Equal(marca.id, products.Get(mesaTO.id).id_manufacturer);
