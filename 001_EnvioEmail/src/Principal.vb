@@ -78,6 +78,7 @@ Public Class Principal
         Dim e_cc As Exception
         Dim e_copiaOculta As Exception
         Dim e_adjunt_firma As Exception
+        Dim e_adjunto As Exception
         Dim i As Exception
 
         Dim err_auth As Net.Mail.SmtpStatusCode
@@ -212,6 +213,7 @@ Public Class Principal
                     End If
                 End If
             End While
+            reader_empleado.Close()
 
             '--- terminamos de leer los emails de defecto para el empleado *--
 
@@ -258,7 +260,7 @@ Public Class Principal
                 End If
 
                 '' con el puerto
-                If int_puertosmtp.ToString.Length = 0 Then
+                If int_puertosmtp = 0 And Not (bol_usarssl And int_puertosmtpssl > 0) Then
                     alertaCorreo = alertaCorreo & vbLf & "No se ha especificado el puerto de la cuenta."
                     todo = False
 
@@ -334,6 +336,7 @@ Public Class Principal
 
                         Send.Body = "<HTML> <HEADER></HEADER> <BODY> <p>" & def_texto & "</p> " & cadena_signature & "</BODY></HTML> "
                     Else
+                        Send.IsBodyHtml = True
                         Send.Body = def_texto & cadena_signature
 
                     End If
@@ -379,9 +382,15 @@ Public Class Principal
                         str_adjuntoemail = readerAdjunto.Item("FICHERO")
 
                         If str_adjuntoemail.Length > 0 Then
-                            Send.Attachments.Add(New Net.Mail.Attachment(str_adjuntoemail))
+                            Try
+                                Send.Attachments.Add(New Net.Mail.Attachment(str_adjuntoemail))
+                            Catch e_adjunto
+                                alertaCorreo = alertaCorreo & vbLf & "No se puedo adjuntar el fichero " & str_adjuntoemail
+                                todo = False
+                            End Try
                         End If
                     End While
+                    readerAdjunto.Close()
 
                     '-------------
 
@@ -402,7 +411,7 @@ Public Class Principal
                     MailServer.EnableSsl = bol_usarssl
 
                     If str_smtpautentificacion = "a" Then
-                        MailServer.Credentials = New System.Net.NetworkCredential(str_nombre_cuenta, str_contrasenia)
+                        MailServer.Credentials = New System.Net.NetworkCredential(str_smtpuser, str_contrasenia)
                     Else
                         MailServer.UseDefaultCredentials = False
                     End If
@@ -411,15 +420,17 @@ Public Class Principal
 
                         actionado = False
                         Try
-                            MailServer.Send(Send)
-                            actionado = True
-                        Catch i
+                            If todo = True Then
+                                MailServer.Send(Send)
+                                actionado = True
+                            End If
+                        Catch i When Not TypeOf i Is Net.Mail.SmtpException
 
                         End Try
 
 
                         If actionado = True Then
-                            fecha = DateTime.Now.ToShortDateString
+                            fecha = DateTime.Now.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
                             hora = DateTime.Now.Hour
                             minuto = DateTime.Now.Minute
 
@@ -516,11 +527,16 @@ Public Class Principal
                             alertaCorreo = alertaCorreo & vbLf & "Tipo de error: " & e_smtp.StatusCode.ToString
                         End If
                     End Try
+                    Send.Dispose()
+                    MailServer.Dispose()
 
                 End If
 
             End If
+            reader_enviar.Close()
         End While
+        reader_emailManual.Close()
+        r.Close()
         If alertaCorreo.Length > 0 Then
             MsgBox("Se han encontrado los siguientes errores: " & vbLf & alertaCorreo, MsgBoxStyle.Information)
         End If

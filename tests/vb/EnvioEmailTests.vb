@@ -27,6 +27,10 @@ Public Class EnvioEmailTests
         Assert.Contains("To: a@dest.test", Mail("Asunto " & Tag & " 1"))
         Assert.Contains("To: b@dest.test", Mail("Asunto " & Tag & " 2"))
         Assert.Equal("1,2", Enviados(cs))
+        ' On a system whose short date reads month first the send date is stored the same.
+        Exec(cs, Email(3, 1, "Tres"), Para(3, "c@dest.test"))
+        Start(Exe("001_EnvioEmail", "EnvioEmail"), {cs, "ID_EMAILS = 3"}, {"EnvioEmail"}, lang:="en_US.UTF-8")
+        Assert.Equal("1,2,3", Enviados(cs))
     End Sub
 
     <Fact>
@@ -39,18 +43,24 @@ Public Class EnvioEmailTests
     End Sub
 
     <Fact>
-    Public Sub ReportsRowsWithoutAccountRecipientOrValidAddressAndLeavesThemUnsent()
+    Public Sub ReportsRowsWithoutAccountRecipientValidAddressServerOrAttachmentAndLeavesThemUnsent()
         Dim cs = NewDb("empresa.sql", Cuenta & "'', '', '', '', '')",
+                       "insert into EMAILS_CONFIGURACION (NOMBRECUENTA, SMTP, PUERTOSMTP) values ('ventas@empresa.test', '127.0.0.1', 1)",
                        Email(1, 0, "Sin cuenta"), Para(1, "a@dest.test"),
                        Email(2, 1, "Sin PARA"), Para(2, "c@dest.test", "COPIA"),
                        Email(3, 1, "Mal correo"), Para(3, "no es correo"),
-                       Email(4, 1, "Bien"), Para(4, "d@dest.test"))
+                       Email(4, 2, "Sin servidor"), Para(4, "e@dest.test"),
+                       Email(5, 1, "Sin adjunto"), Para(5, "f@dest.test"), "insert into EMAILS_ADJUNTOS (ID_EMAILS, FICHERO) values (5, '/tmp/no-existe-" & Tag & ".pdf')",
+                       Email(6, 1, "Bien"), Para(6, "d@dest.test"))
         Dim dialog = Assert.Single(Envio(cs).Dialogs)
         Assert.Contains("Se han encontrado los siguientes errores", dialog)
         Assert.Contains("No ha seleccionado una cuenta de envio", dialog)
         Assert.Contains("Debe especificar una cuenta destino de tipo PARA.", dialog)
         Assert.Contains("No se puedo añadir correo : no es correo", dialog)
-        Assert.Equal("4", Enviados(cs))
+        Assert.Contains("Enviando email para: e@dest.test", dialog)
+        Assert.Contains("No se puedo adjuntar el fichero /tmp/no-existe-" & Tag & ".pdf", dialog)
+        Assert.Null(Mail("Asunto " & Tag & " 5"))
+        Assert.Equal("6", Enviados(cs))
     End Sub
 
     <Fact>
@@ -59,6 +69,12 @@ Public Class EnvioEmailTests
         Envio(cs)
         Assert.NotNull(Mail("Asunto " & Tag & " 1"))
         Assert.Equal("1", Enviados(cs))
+        ' A server that asks for a login gets the account's SMTP user, not its name.
+        Dim servidor As New SmtpConLogin()
+        Exec(cs, "update EMAILS_CONFIGURACION set PUERTOSMTP = " & servidor.Port & ", SMTPUSER = 'usuario.smtp'", Email(2, 1, "Dos"), Para(2, "b@dest.test"))
+        Envio(cs, "ID_EMAILS = 2")
+        Assert.Equal("usuario.smtp:secreto", servidor.Login)
+        Assert.Equal("1,2", Enviados(cs))
     End Sub
 
     <Fact>
@@ -79,12 +95,15 @@ Public Class EnvioEmailTests
         File.WriteAllText(adjunto, "factura")
         Dim cs = NewDb("empresa.sql", Cuenta & "'Firma', '" & logo & "', '', '', '')",
                        Email(1, 1, "<b>Hola</b>", "a"), Para(1, "a@dest.test"),
-                       "insert into EMAILS_ADJUNTOS (ID_EMAILS, FICHERO) values (1, '" & adjunto & "')")
+                       "insert into EMAILS_ADJUNTOS (ID_EMAILS, FICHERO) values (1, '" & adjunto & "')",
+                       Cuenta & "'', '', '', '', '')", Email(2, 2, "<b>Adios</b>", "a"), Para(2, "b@dest.test"))
         Envio(cs)
         Dim m = Mail("Asunto " & Tag & " 1")
         Assert.Contains("<b>Hola</b><HTML> <HEADER></HEADER><BODY>  <p> Firma</p></BODY></HTML>", m)
         Assert.Contains("name=factura-" & Tag & ".txt", m)
         Assert.Contains("name=" & Path.GetFileName(logo), m)
+        ' Without a signature the HTML body is still sent as HTML.
+        Assert.Contains("Content-Type: text/html", Mail("Asunto " & Tag & " 2"))
     End Sub
 
     <Fact>

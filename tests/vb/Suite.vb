@@ -68,12 +68,13 @@ Public Module Suite
     ' Starts a built program with mono. Each window whose title matches a pattern of answer is read
     ' (Ctrl+C, then the clipboard) into Dialogs as "title: text", then answered with Return and Escape,
     ' or with the xdotool commands after a ">" in the pattern ("key End;type x;key Escape"). The program is
-    ' ended when a window titled leftOpen shows, as its user would close it.
-    Public Function Start(exe As String, args As IEnumerable(Of String), Optional answer As String() = Nothing, Optional workDir As String = Nothing, Optional seconds As Integer = 90, Optional leftOpen As String = Nothing) As Run
+    ' ended when a window titled leftOpen shows, as its user would close it. lang is the system's language.
+    Public Function Start(exe As String, args As IEnumerable(Of String), Optional answer As String() = Nothing, Optional workDir As String = Nothing, Optional seconds As Integer = 90, Optional leftOpen As String = Nothing,
+                          Optional lang As String = "es_ES.UTF-8") As Run
         Dim info As New ProcessStartInfo("mono", """" & exe & """ " & String.Join(" ", args.Select(Function(a) """" & a.Replace("\", "\\").Replace("""", "\""") & """"))) With {
             .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True,
             .WorkingDirectory = If(workDir, Path.GetDirectoryName(exe))}
-        info.EnvironmentVariables("LANG") = "es_ES.UTF-8"
+        info.EnvironmentVariables("LANG") = lang
         info.EnvironmentVariables("MONO_IOMAP") = "all"
         info.EnvironmentVariables("DISPLAY") = Display
         Dim run As New Run
@@ -152,3 +153,46 @@ Public Module Suite
         Return sb.ToString()
     End Function
 End Module
+
+' An SMTP server on a free port of this machine that asks for a login: it keeps the "user:password"
+' it is given and accepts one message.
+Public Class SmtpConLogin
+    Public ReadOnly Port As Integer
+    Public Login As String
+    Private ReadOnly listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+
+    Public Sub New()
+        listener.Start()
+        Port = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
+        listener.BeginAcceptTcpClient(AddressOf Serve, Nothing)
+    End Sub
+
+    Private Sub Serve(ar As IAsyncResult)
+        Using client = listener.EndAcceptTcpClient(ar), reader As New StreamReader(client.GetStream()), writer As New StreamWriter(client.GetStream()) With {.AutoFlush = True, .NewLine = vbCrLf}
+            Dim base64 = Function(s As String) Text.Encoding.UTF8.GetString(Convert.FromBase64String(s))
+            writer.WriteLine("220 prueba")
+            Dim line = reader.ReadLine()
+            While line IsNot Nothing AndAlso Not line.StartsWith("QUIT")
+                If line.StartsWith("EHLO") Then
+                    writer.WriteLine("250-prueba" & vbCrLf & "250 AUTH LOGIN")
+                ElseIf line.StartsWith("AUTH LOGIN") Then
+                    writer.WriteLine("334 VXNlcm5hbWU6")
+                    Dim user = base64(reader.ReadLine())
+                    writer.WriteLine("334 UGFzc3dvcmQ6")
+                    Login = user & ":" & base64(reader.ReadLine())
+                    writer.WriteLine("235 ok")
+                ElseIf line.StartsWith("DATA") Then
+                    writer.WriteLine("354 go")
+                    While reader.ReadLine() <> "."
+                    End While
+                    writer.WriteLine("250 ok")
+                Else
+                    writer.WriteLine("250 ok")
+                End If
+                line = reader.ReadLine()
+            End While
+            writer.WriteLine("221 bye")
+        End Using
+        listener.Stop()
+    End Sub
+End Class
