@@ -168,6 +168,10 @@ Public Class Form2
 
             Catch ANTERIOR As Exception
                 MsgBox("Ha ocurrido algún error al abrir el report. Consulte a TELVALIA INFORMATICA SL." & vbLf & ANTERIOR.Message, vbInformation)
+                Report.Dispose()
+                funciones.DESCONECTAR_DBEMP()
+                funciones.DESCONECTAR_DBCOMUN()
+                Me.Close()
                 Exit Sub
             End Try
         Else
@@ -355,6 +359,10 @@ Public Class Form2
                         Dim consulta As String
                         consulta = "select T00.* FROM " & cTabla00 & " T00 " & cWherecampo
                         MsgBox("Error al activar tabla: " & cTabla00 & vbLf & "Marque la opcion de abrir todas las tablas, e intentelo de nuevo." & vbLf & "  " & vbLf & "Sql: " & consulta & vbLf & "mensaje: " & ANTERIOR.Message, vbInformation)
+                        fb_dataReader.Close()
+                        Report.Dispose()
+                        funciones.DESCONECTAR_DBEMP()
+                        funciones.DESCONECTAR_DBCOMUN()
                         Me.Close()
                         Exit Sub
                     End Try
@@ -439,6 +447,9 @@ Public Class Form2
                     TablarPrinc.SelectCommand = sql
                 Catch ANTERIOR As Exception
                     MsgBox("Error al activar tabla: " & cTabla00 & vbLf & ANTERIOR.Message, vbInformation)
+                    Report.Dispose()
+                    funciones.DESCONECTAR_DBEMP()
+                    funciones.DESCONECTAR_DBCOMUN()
                     Me.Close()
                     Exit Sub
                 End Try
@@ -584,6 +595,7 @@ Public Class Form2
                 cCarpetaela = Trim(fb_data_reader.Item("RUTA_ADJUNTOS")) & "\" & Trim(fb_data_reader.Item("RUTAFICHEROSPDF"))
                 If cCarpetaela.Trim("\"c).Length = 0 Then
                     MsgBox("No ha especificado en configuración para guardar los PDF:", vbInformation)
+                    fb_data_reader.Close()
                     Return False
                 End If
 
@@ -591,6 +603,7 @@ Public Class Form2
                 bExisteCarpeta = System.IO.Directory.Exists(cCarpetaela)
                 If bExisteCarpeta = False Then
                     MsgBox("La ruta especificada en configuración para guardar los PDF no existe:" & vbLf & Trim(cCarpetaela), vbInformation)
+                    fb_data_reader.Close()
                     Return False
                 End If
             End If
@@ -863,7 +876,7 @@ Public Class Form2
 
                     Try
                         Report.Prepare()
-                        Report.Export(exporODS, cCarpetaela & "\" & Trim(cnombreExport) & ".odt")
+                        Report.Export(exporODS, cCarpetaela & "\" & Trim(cnombreExport) & ".ods")
                     Catch ex As Exception
                         MsgBox("Ha ocurrido el siguiente error al exportar a ODT" & vbLf & ex.Message, vbInformation)
                         Return False
@@ -1053,6 +1066,11 @@ Public Class Form2
 
         cSQLCONFIGDISENIO = Nothing
         fb_command_DISENIO = Nothing
+
+        ' Without a design for this type of report the report keeps its own styles.
+        If nTAmanofuente = 0 Then
+            Exit Sub
+        End If
 
         config.DesignerSettings.DefaultFont = New Font(cFuente, nTAmanofuente)
 
