@@ -1,7 +1,7 @@
 Imports FirebirdSql.Data.FirebirdClient
 Public Class Principal
 
-    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub Principal_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Me.Visible = True
         'llega el ID_EMPRESA y el filtro
         '---------------------------------------------------
@@ -18,7 +18,7 @@ Public Class Principal
 
         Dim reader_empleado As FbDataReader
         Dim reader_emailManual As FbDataReader
-        Dim r As FbDataReader
+        Dim reader_cuantos As FbDataReader
         Dim str_email_manual As String
 
         Dim str_leer_email_empleado As String
@@ -57,7 +57,7 @@ Public Class Principal
         Dim MailServer As Net.Mail.SmtpClient
         Dim Send As Net.Mail.MailMessage
 
-        Dim str_SqlATta As String
+        Dim str_SqlAdjuntos As String
         Dim readerAdjunto As FbDataReader
         Dim instrucAdjunto As FbCommand
         Dim str_adjuntoemail As String
@@ -73,16 +73,16 @@ Public Class Principal
         Dim update_enviados As String
         Dim actual_enviado As FbCommand
 
-        Dim actionado As Boolean
+        Dim enviado As Boolean
         Dim e_genera As Exception
         Dim e_cc As Exception
         Dim e_copiaOculta As Exception
         Dim e_adjunt_firma As Exception
         Dim e_adjunto As Exception
-        Dim i As Exception
+        Dim e_envio As Exception
 
-        Dim err_auth As Net.Mail.SmtpStatusCode
-        Dim str_actal As String
+        Dim err_estado As Net.Mail.SmtpStatusCode
+        Dim str_errorConocido As String
 
         '---------------------------------------------------
 
@@ -135,9 +135,9 @@ Public Class Principal
 
 
         instrucc_cuentas_todos = New FbCommand(str_count, conexion)
-        r = instrucc_cuentas_todos.ExecuteReader()
-        If r.Read Then
-            cuantos = r.Item("NUM")
+        reader_cuantos = instrucc_cuentas_todos.ExecuteReader()
+        If reader_cuantos.Read Then
+            cuantos = reader_cuantos.Item("NUM")
         End If
 
         Me.Text = "Enviando correos " + "0" + " / " & cuantos.ToString
@@ -369,10 +369,10 @@ Public Class Principal
                     '[---------- adjuntos------ ]
                     'leer y adjuntar Archivo
 
-                    str_SqlATta = "SELECT * FROM EMAILS_ADJUNTOS WHERE ID_EMAILS = " & id_email.ToString
+                    str_SqlAdjuntos = "SELECT * FROM EMAILS_ADJUNTOS WHERE ID_EMAILS = " & id_email.ToString
 
 
-                    instrucAdjunto = New FbCommand(str_SqlATta, conexion)
+                    instrucAdjunto = New FbCommand(str_SqlAdjuntos, conexion)
                     readerAdjunto = instrucAdjunto.ExecuteReader
 
 
@@ -418,18 +418,18 @@ Public Class Principal
 
                     Try
 
-                        actionado = False
+                        enviado = False
                         Try
                             If todo = True Then
                                 MailServer.Send(Send)
-                                actionado = True
+                                enviado = True
                             End If
-                        Catch i When Not TypeOf i Is Net.Mail.SmtpException
+                        Catch e_envio When Not TypeOf e_envio Is Net.Mail.SmtpException
 
                         End Try
 
 
-                        If actionado = True Then
+                        If enviado = True Then
                             fecha = DateTime.Now.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
                             hora = DateTime.Now.Hour
                             minuto = DateTime.Now.Minute
@@ -456,74 +456,74 @@ Public Class Principal
 
                     Catch e_smtp
                         alertaCorreo = alertaCorreo & vbLf & "Enviando email para: " & Trim(str_para) & vbLf
-                        err_auth = e_smtp.StatusCode
-                        str_actal = ""
+                        err_estado = e_smtp.StatusCode
+                        str_errorConocido = ""
 
 
-                        If err_auth = Net.Mail.SmtpStatusCode.MailboxBusy Then
+                        If err_estado = Net.Mail.SmtpStatusCode.MailboxBusy Then
                             alertaCorreo = alertaCorreo & vbLf & "El buzón de destino se está utilizando en estos momentos."
-                            str_actal = "a"
+                            str_errorConocido = "a"
                         End If
 
-                        If err_auth = Net.Mail.SmtpStatusCode.MailboxUnavailable Then
+                        If err_estado = Net.Mail.SmtpStatusCode.MailboxUnavailable Then
                             alertaCorreo = alertaCorreo & vbLf & _
                             "No se ha encontrado el buzón de destino o no se ha podido obtener acceso al mismo."
-                            str_actal = "a"
+                            str_errorConocido = "a"
                         End If
 
-                        If err_auth = Net.Mail.SmtpStatusCode.MailboxNameNotAllowed Then
+                        If err_estado = Net.Mail.SmtpStatusCode.MailboxNameNotAllowed Then
                             alertaCorreo = alertaCorreo & vbLf & "La sintaxis utilizada para especificar el buzón de destino es incorrecta."
-                            str_actal = "a"
+                            str_errorConocido = "a"
 
                         End If
 
-                        If err_auth = Net.Mail.SmtpStatusCode.SyntaxError Then
+                        If err_estado = Net.Mail.SmtpStatusCode.SyntaxError Then
                             alertaCorreo = alertaCorreo & vbLf & "La sintaxis utilizada para especificar un comando o parámetro es incorrecta."
-                            str_actal = "a"
+                            str_errorConocido = "a"
 
                         End If
 
-                        If err_auth = Net.Mail.SmtpStatusCode.LocalErrorInProcessing Then
+                        If err_estado = Net.Mail.SmtpStatusCode.LocalErrorInProcessing Then
                             alertaCorreo = alertaCorreo & vbLf & "El servicio SMTP no puede completar la solicitud." & _
                             "Este error puede producirse si la dirección IP del cliente no puede resolverse (es decir, si una búsqueda inversa produjo un error)." & _
                             "También puede recibir este error si el dominio del cliente se ha identificado como una retransmisión " & _
                             "abierta u origen para el correo electrónico no solicitado (spam)." & _
                             "Para obtener información detallada, vea el documento RFC 2505, que está disponible en http://www.ietf.org."
-                            str_actal = "a"
+                            str_errorConocido = "a"
 
                         End If
 
-                        If err_auth = Net.Mail.SmtpStatusCode.GeneralFailure Then
+                        If err_estado = Net.Mail.SmtpStatusCode.GeneralFailure Then
                             alertaCorreo = alertaCorreo & _
                             vbLf & "No se ha podido llevar a cabo la transacción. Se recibe este error cuando no se puede encontrar el host SMTP especificado."
-                            str_actal = "a"
+                            str_errorConocido = "a"
 
                         End If
 
-                        If err_auth = Net.Mail.SmtpStatusCode.ClientNotPermitted Then
+                        If err_estado = Net.Mail.SmtpStatusCode.ClientNotPermitted Then
                             alertaCorreo = alertaCorreo & vbLf & _
                             "No se ha autenticado el cliente o no tiene permiso para enviar correo utilizando el host SMTP especificado."
-                            str_actal = "a"
+                            str_errorConocido = "a"
 
                         End If
 
-                        If err_auth = Net.Mail.SmtpStatusCode.MustIssueStartTlsFirst Then
+                        If err_estado = Net.Mail.SmtpStatusCode.MustIssueStartTlsFirst Then
                             alertaCorreo = alertaCorreo & vbLf & _
                             "El servidor SMTP está configurado para aceptar únicamente conexiones TLS y el cliente SMTP está intentando conectarse utilizando una conexión que no es TLS." & _
                             "Para solucionarlo, el usuario deberá establecer EnableSsl=true en el cliente SMTP."
-                            str_actal = "a"
+                            str_errorConocido = "a"
 
                         End If
 
-                        If err_auth = Net.Mail.SmtpStatusCode.TransactionFailed Then
+                        If err_estado = Net.Mail.SmtpStatusCode.TransactionFailed Then
                             alertaCorreo = alertaCorreo & vbLf & "La configuración de la cuenta de envio no es correcta." & vbLf & _
                             "Los posibles fallos son:" & vbLf & "- El puerto es erroneo" & vbLf & "- Necesita autenticación" & _
                             vbLf & "- El servidor utiliza conexión SSL" & vbLf & "- La contraseña es incorrecta"
-                            str_actal = "a"
+                            str_errorConocido = "a"
 
                         End If
 
-                        If Not str_actal = "a" Then
+                        If Not str_errorConocido = "a" Then
                             alertaCorreo = alertaCorreo & vbLf & "Tipo de error: " & e_smtp.StatusCode.ToString
                         End If
                     End Try
@@ -536,7 +536,7 @@ Public Class Principal
             reader_enviar.Close()
         End While
         reader_emailManual.Close()
-        r.Close()
+        reader_cuantos.Close()
         If alertaCorreo.Length > 0 Then
             MsgBox("Se han encontrado los siguientes errores: " & vbLf & alertaCorreo, MsgBoxStyle.Information)
         End If

@@ -10,12 +10,10 @@ Module funciones
 
 
     Sub conectar_bd(ByRef cStringconexion)
-        Dim [cstr] As String
-        [cstr] = cStringconexion
         ' Kept so DESCONECTAR_DBEMP reassigns the same string.
-        ccconeccion = [cstr]
+        ccconeccion = cStringconexion
         Try
-            conexion.ConnectionString = [cstr]
+            conexion.ConnectionString = cStringconexion
 
             If conexion.State = ConnectionState.Closed Then
                 conexion.Open()
