@@ -22,7 +22,7 @@ Public Class Form2
 
         Dim vcconfig As String
         Dim vecbatch() As String
-        Dim ccc As String
+        Dim cNombreFrx As String
         Dim cCuentaconex As String
         Dim sql As String
 
@@ -30,7 +30,7 @@ Public Class Form2
         Dim Encontrado As Boolean
         Dim config As FastReport.EnvironmentSettings
         Dim ccoconexion As String
-        Dim ccamposorden As String
+        Dim cIDImpreso As String
         Dim cCriterios As String
         Dim cFiltroAdicional As String
         Dim cNombreEmpresa As String
@@ -57,8 +57,8 @@ Public Class Form2
         vecbatch = Environment.GetCommandLineArgs()
         vcconfig = ""
         ccoconexion = ""
-        ccc = "vacio.frx"
-        ccamposorden = "6"
+        cNombreFrx = "vacio.frx"
+        cIDImpreso = "6"
         ntipoejecucion = ""
         cDesignTrue = "TRUE"
         cNombreEmpresa = ""
@@ -77,7 +77,7 @@ Public Class Form2
         cIncluirfuente = ""
         cAbririmpresorpdf = ""
         cCodigodeImpresion = ""
-        Dim ncopiastrabajo As Integer = 18
+        Dim nArgumentosFijos As Integer = 18
 
         If version = "6" Or version = "7" Then
             Threading.Thread.Sleep(3000)
@@ -86,7 +86,7 @@ Public Class Form2
         If vecbatch.Count > 1 Then
             vcconfig = vecbatch(1)
             ccoconexion = vecbatch(2)
-            ccamposorden = vecbatch(3)
+            cIDImpreso = vecbatch(3)
             cCriterios = vecbatch(4)
             cFiltroAdicional = vecbatch(5)
             ntipoejecucion = vecbatch(6)
@@ -106,7 +106,7 @@ Public Class Form2
 
         ncopias = CInt(Val(copias))
 
-        If Val(ccamposorden) = 0 Then
+        If Val(cIDImpreso) = 0 Then
             MsgBox("No se ha seleccionado impreso.", vbInformation)
             Exit Sub
         End If
@@ -126,48 +126,48 @@ Public Class Form2
         Report = New FastReport.Report()
 
         cproc = "SELECT ID_CONFIG_IMPRESOS, FICHEROFRX, TABLAPRINC, TIPO,GRUPO,SUBGRUPO, DESGLOSE_IMPUESTOS FROM CONFIG_IMPRESOS WHERE ID_CONFIG_IMPRESOS=@ID_CONFIG_IMPRESOS"
-        Dim fb_command_0 As New FbCommand(cproc, funciones.oFBALTALIN)
-        fb_command_0.Parameters.AddWithValue("@ID_CONFIG_IMPRESOS", ccamposorden)
-        Dim fb_data_ReaDer_0 As FbDataReader = fb_command_0.ExecuteReader()
+        Dim fb_command_config As New FbCommand(cproc, funciones.oFBALTALIN)
+        fb_command_config.Parameters.AddWithValue("@ID_CONFIG_IMPRESOS", cIDImpreso)
+        Dim fb_data_reader_config As FbDataReader = fb_command_config.ExecuteReader()
 
         Dim cTabla00 As String
         Dim cTipo As String
-        Dim ccCrupo As String
+        Dim cGrupo As String
         Dim cSubgrupo As String
         Dim cdesgloseimpuestos As String
 
         cTabla00 = ""
         cTipo = ""
-        ccCrupo = ""
+        cGrupo = ""
         cSubgrupo = ""
         cdesgloseimpuestos = ""
 
-        While fb_data_ReaDer_0.Read
-            ccc = fb_data_ReaDer_0.GetString(1)
-            cTabla00 = fb_data_ReaDer_0.GetString(2)
-            cTipo = fb_data_ReaDer_0.GetString(3)
-            ccCrupo = fb_data_ReaDer_0.GetString(4)
-            cSubgrupo = fb_data_ReaDer_0.GetString(5)
-            cdesgloseimpuestos = fb_data_ReaDer_0.GetString(6)
+        While fb_data_reader_config.Read
+            cNombreFrx = fb_data_reader_config.GetString(1)
+            cTabla00 = fb_data_reader_config.GetString(2)
+            cTipo = fb_data_reader_config.GetString(3)
+            cGrupo = fb_data_reader_config.GetString(4)
+            cSubgrupo = fb_data_reader_config.GetString(5)
+            cdesgloseimpuestos = fb_data_reader_config.GetString(6)
             'ESTO ES PARA DISEÑO DE IMPRESOS.
             cTipoDis = cTipo
-            cGrupodis = ccCrupo
+            cGrupodis = cGrupo
             cSubgrupodis = cSubgrupo
             cTablaPrincdis = cTabla00
 
         End While
-        fb_data_ReaDer_0.Close()
-        fb_command_0 = Nothing
+        fb_data_reader_config.Close()
+        fb_command_config = Nothing
         cproc = Nothing
 
-        cFICHERO_FRX = EXTRAE_FICHERO(ccamposorden)
+        cFICHERO_FRX = EXTRAE_FICHERO(cIDImpreso)
 
         If System.IO.File.Exists(cFICHERO_FRX) = True Then
             Try
-                Report.Load((cFICHERO_FRX))
+                Report.Load(cFICHERO_FRX)
 
-            Catch ANTERIOR As Exception
-                MsgBox("Ha ocurrido algún error al abrir el report. Consulte a TELVALIA INFORMATICA SL." & vbLf & ANTERIOR.Message, vbInformation)
+            Catch ex As Exception
+                MsgBox("Ha ocurrido algún error al abrir el report. Consulte a TELVALIA INFORMATICA SL." & vbLf & ex.Message, vbInformation)
                 Report.Dispose()
                 funciones.DESCONECTAR_DBEMP()
                 funciones.DESCONECTAR_DBCOMUN()
@@ -198,12 +198,12 @@ Public Class Form2
         Report.SetParameterValue("ID_empleados", nIDEmpleado)
 
         ' paso los criterios adicionales.
-        Dim ncopiapar As Integer
+        Dim nArgumento As Integer
 
-        ncopiapar = 1
+        nArgumento = 1
 
         For Each arg As String In vecbatch
-            If ncopiapar > ncopiastrabajo Then
+            If nArgumento > nArgumentosFijos Then
                 Dim nposicion As Integer = arg.IndexOf(":")
                 If nposicion > 0 Then
                     Dim cvariable As String = arg.Substring(0, nposicion)
@@ -211,7 +211,7 @@ Public Class Form2
                     Report.SetParameterValue(cvariable, cvalor)
                 End If
             End If
-            ncopiapar += 1
+            nArgumento += 1
         Next
 
         cCuentaconex = Report.Dictionary.Connections.Count
@@ -322,7 +322,7 @@ Public Class Form2
                     Dim fb_data_reader_iban As FbDataReader
 
                     Dim ciban As String
-                    Dim civanFormat As String
+                    Dim cibanFormat As String
 
                     cSQL_iban = "BUSCA_IBAN_REPORT('" & cTabla00 & "'," & nidtabla_derecha.ToString & ")"
                     fb_command_iban = New FbCommand
@@ -333,11 +333,11 @@ Public Class Form2
                     fb_data_reader_iban = fb_command_iban.ExecuteReader()
 
                     ciban = ""
-                    civanFormat = ""
+                    cibanFormat = ""
 
                     If fb_data_reader_iban.Read() = True Then
                         ciban = fb_data_reader_iban.Item("O_CIBAN")
-                        civanFormat = fb_data_reader_iban.Item("O_CIBANFORMAT")
+                        cibanFormat = fb_data_reader_iban.Item("O_CIBANFORMAT")
                     End If
 
                     fb_command_iban = Nothing
@@ -345,7 +345,7 @@ Public Class Form2
                     fb_data_reader_iban = Nothing
 
                     Report.SetParameterValue("cIBAN", ciban)
-                    Report.SetParameterValue("cIBANFormat", civanFormat)
+                    Report.SetParameterValue("cIBANFormat", cibanFormat)
 
                     Dim c_sqltablaPrinc As String
 
@@ -355,10 +355,10 @@ Public Class Form2
                         Tabla = Report.GetDataSource(cTabla00)
                         Tabla.Enabled = True
                         Tabla.SelectCommand = c_sqltablaPrinc
-                    Catch ANTERIOR As Exception
+                    Catch ex As Exception
                         Dim consulta As String
                         consulta = "select T00.* FROM " & cTabla00 & " T00 " & cWherecampo
-                        MsgBox("Error al activar tabla: " & cTabla00 & vbLf & "Marque la opcion de abrir todas las tablas, e intentelo de nuevo." & vbLf & "  " & vbLf & "Sql: " & consulta & vbLf & "mensaje: " & ANTERIOR.Message, vbInformation)
+                        MsgBox("Error al activar tabla: " & cTabla00 & vbLf & "Marque la opcion de abrir todas las tablas, e intentelo de nuevo." & vbLf & "  " & vbLf & "Sql: " & consulta & vbLf & "mensaje: " & ex.Message, vbInformation)
                         fb_dataReader.Close()
                         Report.Dispose()
                         funciones.DESCONECTAR_DBEMP()
@@ -389,7 +389,7 @@ Public Class Form2
                         fb_data_Reader_MAIL = Nothing
                     End If
 
-                    Encontrado = IMPRESION(cDesignTrue, ntipoejecucion, cNombreEmpresa, ccamposorden, nIDEmpleado, cWherecampo, cDIRECCION_EMAIL, cIDDESTINO, cTABLADESTINO, ncopias, cTipo, cIncluirfuente, cAbririmpresorpdf, cCodigodeImpresion)
+                    Encontrado = IMPRESION(cDesignTrue, ntipoejecucion, cNombreEmpresa, cIDImpreso, nIDEmpleado, cWherecampo, cDIRECCION_EMAIL, cIDDESTINO, cTABLADESTINO, ncopias, cTipo, cIncluirfuente, cAbririmpresorpdf, cCodigodeImpresion)
 
                     nImpresiones = nImpresiones + 1
 
@@ -428,7 +428,7 @@ Public Class Form2
 
             If nImpresiones = 0 Then
                 If cDesignTrue = "TRUE" Then
-                    Encontrado = IMPRESION(cDesignTrue, ntipoejecucion, cNombreEmpresa, ccamposorden, nIDEmpleado, "", cDIRECCION_EMAIL, cIDDESTINO, cTABLADESTINO, ncopias, cTipo, cIncluirfuente, cAbririmpresorpdf, cCodigodeImpresion)
+                    Encontrado = IMPRESION(cDesignTrue, ntipoejecucion, cNombreEmpresa, cIDImpreso, nIDEmpleado, "", cDIRECCION_EMAIL, cIDDESTINO, cTABLADESTINO, ncopias, cTipo, cIncluirfuente, cAbririmpresorpdf, cCodigodeImpresion)
                 Else
                     MsgBox("No se han encontrado registros a imprimir.", vbInformation)
                 End If
@@ -439,14 +439,14 @@ Public Class Form2
             ' no hay que hacer ningun filtro adicional.
             If cCriterios.Length > 0 Then
 
-                Dim TablarPrinc As FastReport.Data.TableDataSource
+                Dim TablaPrinc As FastReport.Data.TableDataSource
 
                 Try
-                    TablarPrinc = Report.GetDataSource(cTabla00)
-                    TablarPrinc.Enabled = True
-                    TablarPrinc.SelectCommand = sql
-                Catch ANTERIOR As Exception
-                    MsgBox("Error al activar tabla: " & cTabla00 & vbLf & ANTERIOR.Message, vbInformation)
+                    TablaPrinc = Report.GetDataSource(cTabla00)
+                    TablaPrinc.Enabled = True
+                    TablaPrinc.SelectCommand = sql
+                Catch ex As Exception
+                    MsgBox("Error al activar tabla: " & cTabla00 & vbLf & ex.Message, vbInformation)
                     Report.Dispose()
                     funciones.DESCONECTAR_DBEMP()
                     funciones.DESCONECTAR_DBCOMUN()
@@ -524,7 +524,7 @@ Public Class Form2
                     Report.SetParameterValue("FIRSTLABEL", 5)
                 End If
 
-                Encontrado = IMPRESION(cDesignTrue, ntipoejecucion, cNombreEmpresa, ccamposorden, nIDEmpleado, cFiltroAdicional, cDIRECCION_EMAIL, cIDDESTINO, cTABLADESTINO, ncopias, cTipo, cIncluirfuente, cAbririmpresorpdf, cCodigodeImpresion)
+                Encontrado = IMPRESION(cDesignTrue, ntipoejecucion, cNombreEmpresa, cIDImpreso, nIDEmpleado, cFiltroAdicional, cDIRECCION_EMAIL, cIDDESTINO, cTABLADESTINO, ncopias, cTipo, cIncluirfuente, cAbririmpresorpdf, cCodigodeImpresion)
 
                 If Encontrado = False Then
                     Me.Close()
@@ -568,7 +568,7 @@ Public Class Form2
 
 
         If cDesignTrue = "TRUE" Then
-            GUARDA_FICHERO_BINARIO(ccamposorden, cFICHERO_FRX)
+            GUARDA_FICHERO_BINARIO(cIDImpreso, cFICHERO_FRX)
         End If
 
         Me.Close()
@@ -580,8 +580,8 @@ Public Class Form2
             csalida = "PANTALLA"
         End If
 
-        Dim cCarpetaela As String
-        cCarpetaela = ""
+        Dim cCarpeta As String
+        cCarpeta = ""
         If csalida = "PDF" Or csalida = "EMAIL" Then
 
             Dim sqlpdf As String
@@ -592,17 +592,17 @@ Public Class Form2
             fb_command_pdf = New FbCommand(sqlpdf, funciones.conexion)
             fb_data_reader = fb_command_pdf.ExecuteReader()
             If fb_data_reader.Read() = True Then
-                cCarpetaela = Trim(fb_data_reader.Item("RUTA_ADJUNTOS")) & "\" & Trim(fb_data_reader.Item("RUTAFICHEROSPDF"))
-                If cCarpetaela.Trim("\"c).Length = 0 Then
+                cCarpeta = Trim(fb_data_reader.Item("RUTA_ADJUNTOS")) & "\" & Trim(fb_data_reader.Item("RUTAFICHEROSPDF"))
+                If cCarpeta.Trim("\"c).Length = 0 Then
                     MsgBox("No ha especificado en configuración para guardar los PDF:", vbInformation)
                     fb_data_reader.Close()
                     Return False
                 End If
 
                 Dim bExisteCarpeta As Boolean
-                bExisteCarpeta = System.IO.Directory.Exists(cCarpetaela)
+                bExisteCarpeta = System.IO.Directory.Exists(cCarpeta)
                 If bExisteCarpeta = False Then
-                    MsgBox("La ruta especificada en configuración para guardar los PDF no existe:" & vbLf & Trim(cCarpetaela), vbInformation)
+                    MsgBox("La ruta especificada en configuración para guardar los PDF no existe:" & vbLf & Trim(cCarpeta), vbInformation)
                     fb_data_reader.Close()
                     Return False
                 End If
@@ -734,7 +734,7 @@ Public Class Form2
                 Try
 
                     Report.Prepare()
-                    Report.Export(exporpdf, cCarpetaela + "\" + cnombreExport + ".pdf")
+                    Report.Export(exporpdf, cCarpeta + "\" + cnombreExport + ".pdf")
 
                 Catch ex As Exception
                     MsgBox("Ha ocurrido el siguiente error al crear el fichero PDF" & vbLf & ex.Message, vbInformation)
@@ -742,9 +742,9 @@ Public Class Form2
                 End Try
             Case "EMAIL"
 
-                Dim cCarpetaela_email As String
+                Dim cFicheroPdf_email As String
 
-                cCarpetaela_email = cCarpetaela + "\" + cnombreExport + ".pdf"
+                cFicheroPdf_email = cCarpeta + "\" + cnombreExport + ".pdf"
 
                 Dim exporpdf_email As PDFExport
 
@@ -767,7 +767,7 @@ Public Class Form2
                 Try
 
                     Report.Prepare()
-                    Report.Export(exporpdf_email, (cCarpetaela_email))
+                    Report.Export(exporpdf_email, cFicheroPdf_email)
 
                 Catch ex As Exception
                     MsgBox("Ha ocurrido el siguiente error al crear el fichero PDF" & vbLf & ex.Message, vbInformation)
@@ -776,23 +776,21 @@ Public Class Form2
 
                 Dim HPDFGenerado As String
                 Dim MPDFGenerado As String
-                Dim FechaPDF As String = DateTime.Now.ToShortDateString().ToString
-                HPDFGenerado = (DateTime.Now.Hour).ToString
-                MPDFGenerado = (DateTime.Now.Minute).ToString
+                Dim FechaPDF As String = DateTime.Now.ToShortDateString()
+                HPDFGenerado = DateTime.Now.Hour.ToString
+                MPDFGenerado = DateTime.Now.Minute.ToString
 
                 Dim nlongH As Integer = HPDFGenerado.Length
                 Dim nlongM As Integer = MPDFGenerado.Length
 
                 If nlongH = 1 Then
-                    HPDFGenerado = "0" & HPDFGenerado.ToString
+                    HPDFGenerado = "0" & HPDFGenerado
                 End If
                 If nlongM = 1 Then
-                    MPDFGenerado = "0" & MPDFGenerado.ToString
+                    MPDFGenerado = "0" & MPDFGenerado
                 End If
 
-                Dim nlong As Integer = FechaPDF.Trim.Length
-
-                Dim FechaEmail As String
+                        Dim FechaEmail As String
                 FechaEmail = ""
                 Try
                     Dim DayPDFEnvio As String = CStr(DateTime.Now.Day)
@@ -800,8 +798,8 @@ Public Class Form2
                     Dim YearPDFEnvio As String = CStr(DateTime.Now.Year)
 
                     FechaEmail = MonthPDFEnvio & "/" & DayPDFEnvio & "/" & YearPDFEnvio
-                Catch ANTERIOR As Exception
-                    MsgBox("No es posible convertir el tipo de fecha " & FechaPDF.ToString & "Consulte a TELVALIA INFORMÁTICA. error envio email.", vbInformation)
+                Catch ex As Exception
+                    MsgBox("No es posible convertir el tipo de fecha " & FechaPDF & "Consulte a TELVALIA INFORMÁTICA. error envio email.", vbInformation)
                 End Try
 
                 Dim hEmailAct As String
@@ -809,7 +807,7 @@ Public Class Form2
 
                 Dim csql_email As String
 
-                csql_email = "EMAILS_GENERAR(" & cIDImpreso & ",'" & Replace(CStr(cfiltros), "'", "''") & "'," & nIDEmpleadoActivo & ",'" & Replace(CStr(cnombreExport), "'", "''") & ".pdf','" & Replace(CStr(CCORREO), "'", "''") & "', " & NIDDESTINO & ",'" & Replace(CStr(CTABLADESTINO), "'", "''") & "','" + FechaEmail + "','" + hEmailAct + "','" + Replace(cCarpetaela, "'", "''") + "','" + Replace(cTipoDis, "'", "''") + "','" + Replace(cGrupodis, "'", "''") + "','" + Replace(cSubgrupodis, "'", "''") + "','" + Replace(cTablaPrincdis, "'", "''") + "')"
+                csql_email = "EMAILS_GENERAR(" & cIDImpreso & ",'" & Replace(CStr(cfiltros), "'", "''") & "'," & nIDEmpleadoActivo & ",'" & Replace(CStr(cnombreExport), "'", "''") & ".pdf','" & Replace(CStr(CCORREO), "'", "''") & "', " & NIDDESTINO & ",'" & Replace(CStr(CTABLADESTINO), "'", "''") & "','" + FechaEmail + "','" + hEmailAct + "','" + Replace(cCarpeta, "'", "''") + "','" + Replace(cTipoDis, "'", "''") + "','" + Replace(cGrupodis, "'", "''") + "','" + Replace(cSubgrupodis, "'", "''") + "','" + Replace(cTablaPrincdis, "'", "''") + "')"
 
                 Dim fb_comman_email_gen As New FbCommand
                 fb_comman_email_gen.CommandType = CommandType.StoredProcedure
@@ -831,11 +829,11 @@ Public Class Form2
 
 
                 If exportXLS.ShowDialog() Then
-                    cCarpetaela = funciones.SELECTOR_CARPERTA()
+                    cCarpeta = funciones.SELECTOR_CARPERTA()
 
                     Try
                         Report.Prepare()
-                        Report.Export(exportXLS, cCarpetaela & "\" & Trim(cnombreExport) & ".xls")
+                        Report.Export(exportXLS, cCarpeta & "\" & Trim(cnombreExport) & ".xls")
                     Catch ex As Exception
                         MsgBox("Ha ocurrido el siguiente error al exportar a XLS" & vbLf & ex.Message, vbInformation)
                         Return False
@@ -853,11 +851,11 @@ Public Class Form2
 
 
                 If exportCSV.ShowDialog() Then
-                    cCarpetaela = funciones.SELECTOR_CARPERTA()
+                    cCarpeta = funciones.SELECTOR_CARPERTA()
 
                     Try
                         Report.Prepare()
-                        Report.Export(exportCSV, cCarpetaela & "\" & Trim(cnombreExport) & ".csv")
+                        Report.Export(exportCSV, cCarpeta & "\" & Trim(cnombreExport) & ".csv")
                     Catch ex As Exception
                         MsgBox("Ha ocurrido el siguiente error al exportar a CSV" & vbLf & ex.Message, vbInformation)
                         Return False
@@ -872,11 +870,11 @@ Public Class Form2
                 exporODS.OpenAfterExport = True
 
                 If exporODS.ShowDialog() Then
-                    cCarpetaela = funciones.SELECTOR_CARPERTA()
+                    cCarpeta = funciones.SELECTOR_CARPERTA()
 
                     Try
                         Report.Prepare()
-                        Report.Export(exporODS, cCarpetaela & "\" & Trim(cnombreExport) & ".ods")
+                        Report.Export(exporODS, cCarpeta & "\" & Trim(cnombreExport) & ".ods")
                     Catch ex As Exception
                         MsgBox("Ha ocurrido el siguiente error al exportar a ODT" & vbLf & ex.Message, vbInformation)
                         Return False
@@ -899,10 +897,10 @@ Public Class Form2
         fb_command_pdf.Parameters.AddWithValue("@ID_CONFIG_IMPRESOS", cIDImpreso)
         fb_data_reader = fb_command_pdf.ExecuteReader()
         If fb_data_reader.Read() Then
-            Dim extraerfrx As Object = CType(fb_data_reader.Item("Fichero"), Byte())
+            Dim extraerfrx As Byte() = fb_data_reader.Item("Fichero")
             Dim NOMBRE_FICHERO As String = fb_data_reader.Item("Nombre")
             cficheroFRX = Trim(cRutaTemp) & "" & Trim(NOMBRE_FICHERO) & ".FRX"
-            Dim fs As FileStream = New FileStream((cficheroFRX), FileMode.Create, FileAccess.Write)
+            Dim fs As FileStream = New FileStream(cficheroFRX, FileMode.Create, FileAccess.Write)
             fs.Write(extraerfrx, 0, extraerfrx.Length)
             fs.Close()
         End If
