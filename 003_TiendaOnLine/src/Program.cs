@@ -59,7 +59,6 @@ namespace TiendaOnLine
                 //Nombre del servidor donde está la base de datos, el número de puerto, el nombre del programa y el código del empleado se va a recuperar el fichero .ini de configuración
                 if (File.Exists(cPath + "\\TO_Configuracion.ini"))
                 {
-                    StreamReader reFicIni = new StreamReader(cPath + "\\TO_Configuracion.ini");
                     cFicConfIni = cPath + "\\TO_Configuracion.ini";
                     var MyIni = new IniFile(cFicConfIni);
                     cNombreServer = MyIni.Read("Nombre", "Servidor");
@@ -70,7 +69,6 @@ namespace TiendaOnLine
                     cFunc = "SubirArticulos";
                     cMensaje = "sincronizar artículos, familias y subfamilias";
                     lMuestraMensaje = false;
-                    cFunc = "SubirArticulos";
                 }
                 else
                 {
@@ -118,8 +116,8 @@ namespace TiendaOnLine
                     Environment.Exit(0);
                 }
 
-                FbCommand cmd3 = new FbCommand("SELECT MODULO_TIENDAONLINE, NumMantenimiento FROM VERSION", ConexionPedisol);
-                FbDataReader oSetVersion = cmd3.ExecuteReader();
+                FbCommand cmdVersion = new FbCommand("SELECT MODULO_TIENDAONLINE, NumMantenimiento FROM VERSION", ConexionPedisol);
+                FbDataReader oSetVersion = cmdVersion.ExecuteReader();
                 oSetVersion.Read();
 
                 //Si no tiene suscripción para el software no se podrá enviar el artículo
@@ -328,8 +326,8 @@ namespace TiendaOnLine
                             Environment.Exit(0);
                         }
                     }
-                    FbCommand cmdActulizar = new FbCommand("UPDATE ARTICULOS SET TO_ID_IMAGEN=0 WHERE TO_ID_ARTICULOS=" + nIDDeTienda, Conexion);
-                    cmdActulizar.ExecuteNonQuery();
+                    FbCommand cmdActualizar = new FbCommand("UPDATE ARTICULOS SET TO_ID_IMAGEN=0 WHERE TO_ID_ARTICULOS=" + nIDDeTienda, Conexion);
+                    cmdActualizar.ExecuteNonQuery();
                     MessageBox(0, "Se ha borrado la imagen para el artículo seleccionado en la tienda online.", "Atención", 0);
                     cFicLog.WriteLine("---Se ha borrado la imagen para el artículo seleccionado en la tienda online.");
                     cFicLog.Close();
@@ -560,8 +558,7 @@ namespace TiendaOnLine
             //Se graba la imagen
             if (oSetArticulo["IMAGEN"] != DBNull.Value)
             {
-                byte[] MyData = new byte[0];
-                MyData = (byte[])(oSetArticulo["IMAGEN"]);
+                byte[] MyData = (byte[])oSetArticulo["IMAGEN"];
                 // Create truncates a file left there, so no old trailing bytes stay after a shorter image.
                 FileStream fs = new FileStream(cArchivo, FileMode.Create, FileAccess.Write);
                 fs.Write(MyData, 0, MyData.Length);
@@ -804,7 +801,7 @@ namespace TiendaOnLine
                         // its send flag. Otherwise it is tried again on the next run.
                         if (nIDArticuloTO > 0)
                         {
-                            AltaDescuentos(Conexion, BaseUrl, Account, Password, Convert.ToInt64(nIDArticuloTO.ToString()), Convert.ToDecimal(oSetArticulos[cDTO].ToString()));
+                            AltaDescuentos(Conexion, BaseUrl, Account, Password, nIDArticuloTO, Convert.ToDecimal(oSetArticulos[cDTO].ToString()));
                             // The update hour comes from EMPLE_MODI_H, the article's last change
                             // hour, and not from the current clock.
                             cmdArt1 = new FbCommand("UPDATE ARTICULOS SET TO_ID_ARTICULOS=" + nIDArticuloTO + ", TO_ENVIARARTWEB=' ',TO_F_ULTACTUALIZACION='" + ConvierteFechaHora(DateTime.Now, "FB", false) + "',TO_H_ULTACTUALIZACION='" + oSetArticulos["EMPLE_MODI_H"].ToString() + "' WHERE ID_ARTICULOS=" + nIDArticuloFB, Conexion);
@@ -914,7 +911,7 @@ namespace TiendaOnLine
                     
                     ArticuloFactory.Update(ArtTiendaWF);
                     // The discount is replaced for both visible and deactivated products.
-                    AltaDescuentos(Conexion, BaseUrl, Account, Password, Convert.ToInt64(nIDArticuloTO.ToString()), Convert.ToDecimal(oSetArticulos[cDTO].ToString()));
+                    AltaDescuentos(Conexion, BaseUrl, Account, Password, nIDArticuloTO, Convert.ToDecimal(oSetArticulos[cDTO].ToString()));
                     cmdArt1 = new FbCommand("UPDATE ARTICULOS SET TO_F_ULTACTUALIZACION='" + ConvierteFechaHora(DateTime.Now, "FB", false) + "', TO_ENVIARARTWEB=' ',TO_H_ULTACTUALIZACION='" + oSetArticulos["EMPLE_MODI_H"].ToString() + "' WHERE ID_ARTICULOS=" + nIDArticuloFB, Conexion);
                     cmdArt1.ExecuteNonQuery();
                     cFicLog.WriteLine("---Actualizado artículo " + cReferencia + ": " + oSetArticulos[cReferencia].ToString().TrimEnd() + " nombre: " + oSetArticulos["NOMBRE_ART"].ToString());
@@ -934,8 +931,8 @@ namespace TiendaOnLine
                 SubirImagen(Conexion, BaseUrl, Account, Password, oSetArticulos);
                 // The image flag is cleared even when the upload failed inside SubirImagen, so a
                 // failed image is not retried.
-                FbCommand cmdArtMarca = new FbCommand("UPDATE ARTICULOS SET ENVIMAGENWEB=' ' WHERE ID_ARTICULOS=" + nIDArticuloFB, Conexion);
-                cmdArtMarca.ExecuteNonQuery();
+                FbCommand cmdArtImagen = new FbCommand("UPDATE ARTICULOS SET ENVIMAGENWEB=' ' WHERE ID_ARTICULOS=" + nIDArticuloFB, Conexion);
+                cmdArtImagen.ExecuteNonQuery();
                 cFicLog.WriteLine("---Nueva imagen para el artículo: " + oSetArticulos["NOMBRE_ART"].ToString());
             }
             // A final pass sends every stock row flagged TO_ENVIARSTOCKWEB, including rows for
@@ -952,7 +949,7 @@ namespace TiendaOnLine
         public static void AltaFamiliasySubfamilias(FbConnection Conexion, long nIdTienda, long nIdIdioma, string BaseUrl, string Account, string Password, long nIDCategoriaHome)
         {
             String cFamilia="", cSubFamilia="";
-            bool lExiteFamilia=false, lAltaSubFamilia=false;
+            bool lExisteFamilia=false, lAltaSubFamilia=false;
             long nIDFamFB = 0, nIDFamiliaTO = 0, nIDSubFamilia=0, nIDSubFamiliaTO=0;
 
             FbCommand cmdFam = new FbCommand("SELECT * FROM FAMILIAS WHERE VISIBLEWEB='a'", Conexion);
@@ -965,7 +962,7 @@ namespace TiendaOnLine
             idioma.id = nIdIdioma;
             while (oSetFam.Read())
             {                
-                lExiteFamilia = false;
+                lExisteFamilia = false;
                 lAltaSubFamilia = false;
                 nIDFamFB = Convert.ToInt64(oSetFam["ID_FAMILIAS"]);
 
@@ -993,7 +990,7 @@ namespace TiendaOnLine
 
                         if (nIDFamiliaTO > 0)
                         {
-                            lExiteFamilia = true;
+                            lExisteFamilia = true;
                             FbCommand cmdFamEstTO = new FbCommand("UPDATE FAMILIAS SET TO_ID_FAMILIAS="+nIDFamiliaTO+" WHERE ID_FAMILIAS="+ nIDFamFB, Conexion);
                             cmdFamEstTO.ExecuteNonQuery();
                         }                        
@@ -1055,7 +1052,7 @@ namespace TiendaOnLine
                 {
                     // Already linked: both the family and its linked subfamilies get refreshed
                     // below.
-                    lExiteFamilia = true;
+                    lExisteFamilia = true;
                     lAltaSubFamilia = true;
                     nIDFamiliaTO = Convert.ToInt64(oSetFam["TO_ID_FAMILIAS"]);
                 }
@@ -1148,7 +1145,7 @@ namespace TiendaOnLine
                     oSetSubFam.Close();
                 }
 
-                if (lExiteFamilia && nIDFamiliaTO > 0)
+                if (lExisteFamilia && nIDFamiliaTO > 0)
                 {
                     try
                     {
@@ -1472,15 +1469,15 @@ namespace TiendaOnLine
                     lActualizarTransportista = false;
                     nTransportistaFB = Convert.ToInt64(oSettransNombre["ID_TRANSPORTISTAS"]);
 
-                    FbCommand cmdArtMarca = new FbCommand("UPDATE TRANSPORTISTAS SET TO_ID_TRANSPORTISTAS=" + nIdTransportistaTO + " WHERE ID_TRANSPORTISTAS=" + nTransportistaFB, Conexion);
-                    cmdArtMarca.ExecuteNonQuery();
+                    FbCommand cmdTransportistaTO = new FbCommand("UPDATE TRANSPORTISTAS SET TO_ID_TRANSPORTISTAS=" + nIdTransportistaTO + " WHERE ID_TRANSPORTISTAS=" + nTransportistaFB, Conexion);
+                    cmdTransportistaTO.ExecuteNonQuery();
                 }
             }
             
             if (lAltaTransportista)
             {
                 Bukimedia.PrestaSharp.Entities.carrier Transportista = carrierFact.Get(nIdTransportistaTO);
-                Transportista.name = cNombreTransportista.ToString().TrimEnd();
+                Transportista.name = cNombreTransportista.TrimEnd();
                 Transportista.active = 1;
                 carrierFact.Update(Transportista);
             }
@@ -1560,9 +1557,9 @@ namespace TiendaOnLine
             String cValor = "";
             String cValores = "";
             int nLong = 0;
-            long nIDformaPagoFook = 0;
+            long nIDformaPagoFB = 0;
             long nIDTransportistaFB = 0;
-            long nNIDClidireccionesWFP = 0;
+            long nIDClidireccionesFB = 0;
             CarrierFactory carrierFact;
 
             // The carrier is resolved first. This also links a local carrier by name, or pushes
@@ -1598,7 +1595,7 @@ namespace TiendaOnLine
 
                 while (oSetDirec.Read())
                 {
-                    nNIDClidireccionesWFP = Convert.ToInt64(oSetDirec["ID_CLIDIRECCIONES"]);
+                    nIDClidireccionesFB = Convert.ToInt64(oSetDirec["ID_CLIDIRECCIONES"]);
                 }
                 oSetDirec.Close();
             }
@@ -1621,7 +1618,7 @@ namespace TiendaOnLine
             oSetForPago.Read();
             if (lActualizarFPagoFB)
             {
-                nIDformaPagoFook = Convert.ToInt64(oSetForPago["ID_FORMAPAGO"]);
+                nIDformaPagoFB = Convert.ToInt64(oSetForPago["ID_FORMAPAGO"]);
             }
             oSetForPago.Close();            
 
@@ -1642,7 +1639,7 @@ namespace TiendaOnLine
                         cValor = nIDDelegacion.ToString();
                         break;
                     case "ID_FORMAPAGO":
-                        cValor = nIDformaPagoFook.ToString();
+                        cValor = nIDformaPagoFB.ToString();
                         break;
                     case "ID_DEPARTAMENTOS":
                         cValor = nIDDepartamento.ToString();
@@ -1747,7 +1744,7 @@ namespace TiendaOnLine
                     case "ID_CLIDIRECCIONES_SUB2":
                         if (Pedido.id_address_delivery>0)
                         {
-                            cValor = nNIDClidireccionesWFP.ToString();
+                            cValor = nIDClidireccionesFB.ToString();
                         }
                         else
                         {
@@ -1797,7 +1794,7 @@ namespace TiendaOnLine
             Resultado.Close();
 
             //Actualizar el campo ID_FORMAPAGO una vez creado  el pedido
-            FbCommand cmdArtUp = new FbCommand("UPDATE PEDIDOS SET ID_FORMAPAGO=" + nIDformaPagoFook + " WHERE ID_PEDIDOS=" + nIDPedidoFB, Conexion);
+            FbCommand cmdArtUp = new FbCommand("UPDATE PEDIDOS SET ID_FORMAPAGO=" + nIDformaPagoFB + " WHERE ID_PEDIDOS=" + nIDPedidoFB, Conexion);
             cmdArtUp.ExecuteNonQuery();
             FbCommand cmdArtProc = new FbCommand();
             cmdArtProc.CommandType = CommandType.StoredProcedure;
@@ -1970,7 +1967,7 @@ namespace TiendaOnLine
                 }
             }
             oSetImp.Close();
-            cFicLog.WriteLine("---Alta del pedido con referencia : '" + Pedido.reference + "' forma pago " + Pedido.payment + " id forma pago fb " + nIDformaPagoFook.ToString());
+            cFicLog.WriteLine("---Alta del pedido con referencia : '" + Pedido.reference + "' forma pago " + Pedido.payment + " id forma pago fb " + nIDformaPagoFB.ToString());
         }
 
         /// <summary>
@@ -2236,7 +2233,7 @@ namespace TiendaOnLine
                         Bukimedia.PrestaSharp.Entities.address WFDirec = DirFactory.Get(id);
 
                         //Se comprueba si la dirección de la tienda online ya está relacionada con una dirección del cliente en la base de datos
-                        string cSqlCliDir = "SELECT ID_CLIDIRECCIONES FROM CLIDIRECCIONES WHERE TO_ID_CLIDIRECCIONES=" + Convert.ToInt64(id);
+                        string cSqlCliDir = "SELECT ID_CLIDIRECCIONES FROM CLIDIRECCIONES WHERE TO_ID_CLIDIRECCIONES=" + id;
                         cmdCliDirec = new FbCommand(cSqlCliDir, Conexion);
                         oSetCliDirecciones = cmdCliDirec.ExecuteReader();
 
@@ -2404,10 +2401,10 @@ namespace TiendaOnLine
                             if (nIDCliDireccionFB > 0)
                             {
                                 //Si la relación ya existe se actualizan los datos de la dirección
-                                FbCommand cmdFBUpdatePago = new FbCommand("UPDATE CLIDIRECCIONES SET DENOMINACION='" + TextoSql(WFDirec.alias) + "', E_MAIL='" + TextoSql(Cliente.email) + "', WEB='" + TextoSql(Cliente.website) +
+                                FbCommand cmdFBUpdateDir = new FbCommand("UPDATE CLIDIRECCIONES SET DENOMINACION='" + TextoSql(WFDirec.alias) + "', E_MAIL='" + TextoSql(Cliente.email) + "', WEB='" + TextoSql(Cliente.website) +
                                     "', CIF_NIF='" + TextoSql(WFDirec.vat_number) + "', DIRECCION='" + TextoSql(WFDirec.address1 + " " + WFDirec.address2) + "', MOVIL='" + TextoSql(WFDirec.phone_mobile) + "', TELEFONOS='" + TextoSql(WFDirec.phone) + "', ID_PAISES=" + nIDPaisFB.ToString()
                                     + ", ID_POBLACIONES=" + nIDPoblacionFB.ToString() + ", ID_PROVINCIA=" + nIDProvinciaFB.ToString() + " WHERE ID_CLIDIRECCIONES=" + nIDCliDireccionFB, Conexion);
-                                cmdFBUpdatePago.ExecuteNonQuery();
+                                cmdFBUpdateDir.ExecuteNonQuery();
                                 cFicLog.WriteLine("---Se han actualizado los datos de la dirección del cliente " + Cliente.firstname + " " + Cliente.lastname);
                             }
                         }
@@ -2448,7 +2445,7 @@ namespace TiendaOnLine
                 "WHEN 261 THEN 'B' || rdb$fields.RDB$FIELD_SUB_TYPE ELSE 'C' END AS TipoColumna " +
                 "FROM rdb$procedure_parameters INNER JOIN rdb$procedures  ON rdb$procedures.rdb$procedure_name = rdb$procedure_parameters.rdb$procedure_name " +
                 "INNER JOIN rdb$fields  ON rdb$fields.rdb$field_name = rdb$procedure_parameters.rdb$field_source " +
-                "WHERE rdb$procedure_parameters.RDB$PARAMETER_TYPE = 0 AND rdb$procedures.RDB$PROCEDURE_NAME='" + cTabla.ToString() + "_INSERT' " +
+                "WHERE rdb$procedure_parameters.RDB$PARAMETER_TYPE = 0 AND rdb$procedures.RDB$PROCEDURE_NAME='" + cTabla + "_INSERT' " +
                 "ORDER BY rdb$procedure_parameters.rdb$parameter_number", Conexion);
             FbDataReader Resultado = cmd.ExecuteReader();
             return Resultado;
@@ -2468,7 +2465,7 @@ namespace TiendaOnLine
             //Si recibimos como parámetro desde el txt de configuración el código de empleado se comprueba que el código recibido sea correcto y se asigna el id de empleado
             if (!cCodEmpleado.Equals(""))
             {
-                cmdTemp = new FbCommand("SELECT ID_DELEGACIONES, ID_DEPARTAMENTOS, ID_EMPLEADOS FROM EMPLEADOS WHERE CODIGO_EMPLE = '" + TextoSql(cCodEmpleado.ToString().TrimEnd()) + "'", Conexion);
+                cmdTemp = new FbCommand("SELECT ID_DELEGACIONES, ID_DEPARTAMENTOS, ID_EMPLEADOS FROM EMPLEADOS WHERE CODIGO_EMPLE = '" + TextoSql(cCodEmpleado.TrimEnd()) + "'", Conexion);
                 oSetEmplTemp = cmdTemp.ExecuteReader();
                 if(oSetEmplTemp.Read())
                 { 
@@ -2603,7 +2600,7 @@ namespace TiendaOnLine
 
             for (nFila = 0; nFila <= oSetResul.FieldCount - 1; nFila++)
             {
-                cNomCampoFor = oSetResul.GetName(nFila).ToString().Trim();
+                cNomCampoFor = oSetResul.GetName(nFila).Trim();
                 if (cNomCampoFor.Contains(cNomCampo))
                 {
                     //Valor de la columna
